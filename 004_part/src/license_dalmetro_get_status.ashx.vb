@@ -1,0 +1,59 @@
+Imports System.Web
+Imports System.Web.Services
+Imports System.Web.Script.Serialization
+Imports HelpersAutoprov
+Imports HelpersObnorelPublic
+Imports AutoprovConsts
+Imports HelpersLicensing_2015
+Imports v2017 = AutoprovLibs.v2017.Cloud.Response_Licensing.License
+Imports _responses = HelpersLicensing_2015.structures.HandlerResponse
+Imports _requests = HelpersLicensing_2015.structures.HandlerRequest
+
+Imports System
+
+Public Class license_dalmetro_get_status
+    Implements System.Web.IHttpHandler
+
+
+
+    Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
+
+        Dim response As New _responses.ResponseSoftphoneAPI()
+
+        Dim jsSerial As New JavaScriptSerializer
+        Dim responseStatus As Enums.ResponseStatus = 0
+
+        Dim _license As XLicense.Lic = HttpContext.Current.Application("AppVarName_License")
+        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, 1033)
+        Dim action As New DoAction()
+
+        Dim licCode = action.GetActivationKey(urlParams.LicenseKey, urlParams.scheme.GUID, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID)
+
+        If licCode.LicenseKey = "" Then
+            responseStatus = 2279
+        ElseIf Not (licCode.IsActive) Then
+            responseStatus = 3031
+        Else
+            Dim msgPhoneStatus As Enums.PhoneStatus = LICID.GetPhoneStatus(licCode, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID, False)
+            If msgPhoneStatus = 0 Then
+
+                responseStatus = 9501
+            Else
+                responseStatus = 5001
+            End If
+        End If
+
+
+        response.ResponseStatus = responseStatus
+        response.ResponseStatusString = System.Enum.GetName(GetType(Enums.ResponseStatus), responseStatus)
+
+        json.ResponseJSonObject(response)
+    End Sub
+
+    ReadOnly Property IsReusable() As Boolean Implements IHttpHandler.IsReusable
+        Get
+            Return False
+        End Get
+    End Property
+
+End Class
