@@ -104,6 +104,32 @@ Partial Class AutoprovKeyPage
 #Region "functions and subs"
 
     ''' <summary>
+    ''' Read the server licence from the application: False (with the error page) only when there is none
+    ''' </summary>
+    Private Function checkApplicationLicence() As Boolean
+        _license = Application("AppVarName_License")
+        If _license Is Nothing Then
+            responseErrorHTML(errorMessage.invalidLicence)
+            Return False
+        End If
+        _licIsValidLicence = Not _license.Err
+        _licSaltKey = _license.saltKey
+        _licSimultaneousPolls = _license.SimultaneousPolls
+        _licAllowDisablePoll = _license.AllowDisablePoll
+        _licActivatePollTimer = _license.ActivatePollTimer
+        _licPollTimer = _license.pollTimer
+        _licAutoprovURL = _license.autoprovURL
+        _licValidUntil = _license.ValidUntil
+        _licEnableBranding = _license.EnableBranding
+        _licParams = _license.Params
+        _licEnableFallback = _license.EnableFallback
+        _licFallbackURL = _license.FallbackURL
+        _licServerGUID = _license.ServerGUID
+        _licEnableACS = _license.EnableACS
+        Return True
+    End Function
+
+    ''' <summary>
     ''' Init application configuration params from DB
     ''' </summary>
     ''' <remarks></remarks>
@@ -715,7 +741,7 @@ Partial Class AutoprovKeyPage
 
         Dim aprParams As New List(Of PhoneParams.AprParam)
         If schemeGUID > "" Then
-            Dim dt_SchemeParam As DataRow = Queries2.XWCG.getParams(schemeGUID, "", ParamsTypes.params_scheme, 0)
+            Dim dt_SchemeParam As DataRow = Queries2.XWCG.getParams(schemeGUID, "", ParamsTypes.ParamsScheme, 0)
             Dim dt_UserParams As DataRow = Queries2.XWCG.getParams(schemeGUID, "", ParamsTypes.params_phoneautoprov, 0)
             Dim dt_GroupParams As DataRow = Nothing
             If groupGUID > "" Then dt_GroupParams = Queries2.XWCG.groupParams(groupGUID)
@@ -726,7 +752,7 @@ Partial Class AutoprovKeyPage
             'send a message to the phone
             If errorType = 0 Then errorType = ErrorTypes.invalidConfig
             If messageType = -1 Then messageType = MessageTypes.emptyScheme
-            Dim dt_dftMessageParams As DataRow = Queries2.XWCG.getParams("", _reqLCID, ParamsTypes.params_phonemessage, messageType)
+            Dim dt_dftMessageParams As DataRow = Queries2.XWCG.getParams("", _reqLCID, ParamsTypes.ParamsSystemMessages, messageType)
             aprParams = PhoneParams.GetDbAprParams(dt_dftMessageParams, Nothing, Nothing)
         End If
 

@@ -14,6 +14,7 @@ Public Class HelpersLicenseForm
         NotSet
         TfrmSettingsEditor
         TfrmLicenseSplash
+        Dalmetro
     End Enum
 
     Public Enum LicenseImportResult
@@ -30,6 +31,8 @@ Public Class HelpersLicenseForm
         CloseWindow
         TerminatePhone
         ImportLicense
+        ExtendedWithoutCreateTrial
+        ResponseStatusCodeChanged
     End Enum
 
     Public Enum AlertTypes
@@ -155,7 +158,7 @@ Public Class HelpersLicenseForm
 
         Public Sub New(ByVal requ As System.Web.HttpRequest, ByVal defaultLCID As Integer)
 
-            Dim request As AutoprovLibs.v2017.Cloud.Request = HelpersTerziusPublic.Data.QueryStringToObject(Of AutoprovLibs.v2017.Cloud.Request)(requ.Url.Query, "&")
+            Dim request As AutoprovLibs.v2017.Cloud.Request = HelpersObnorelPublic.Data.QueryStringToObject(Of AutoprovLibs.v2017.Cloud.Request)(requ.Url.Query, "&")
             Dim requestType As AutoprovLibs.v2017.Cloud.Enums.RequestType
             If [Enum].TryParse(request.requ, requestType) Then 'avoid error when Microsoft team corrupt the query string
                 ' Enum.TryParse accepts any integer string, e.g. "999", even when no member has
@@ -175,7 +178,7 @@ Public Class HelpersLicenseForm
                 ' same query parser read it.
                 dataString = Replace(dataString, ";", "&")
 
-                cloudRequestData = HelpersTerziusPublic.Data.QueryStringToObject(Of AutoprovLibs.v2017.Cloud.IncomingParams.Licenscing)(dataString, "&")
+                cloudRequestData = HelpersObnorelPublic.Data.QueryStringToObject(Of AutoprovLibs.v2017.Cloud.IncomingParams.Licenscing)(dataString, "&")
                 AutoprovLibs.v2017.Cloud.Tools.ParseRequestData(cloudRequestData)
 
                 SessionID = cloudRequestData.SessionID
@@ -256,7 +259,7 @@ Public Class HelpersLicenseForm
                     For I As Integer = 0 To cuArray.Length - 1
                         If cuArray(I) > "" AndAlso Not (cuArray(I).StartsWith("[")) Then uArray.Add(cuArray(I))
                     Next
-                    CuNr = HelpersTerziusPublic.Common.ArrayToString(uArray, "-")
+                    CuNr = HelpersObnorelPublic.Common.ArrayToString(uArray, "-")
                 End If
             End If
 
@@ -403,7 +406,7 @@ Public Class HelpersLicenseForm
             sb.AppendFormat(nl + "      'left':$('#{0}').position().left", td_alertAnchor_clientID)
             sb.Append(nl + "        });")
             sb.Append(nl + "});")
-            HelpersTerziusPublic.Scripts.RegStartupScript(sb.ToString, "key_js_license_ShowMessage")
+            HelpersObnorelPublic.Scripts.RegStartupScript(sb.ToString, "key_js_license_ShowMessage")
 
         End Sub
 

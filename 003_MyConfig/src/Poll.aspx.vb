@@ -455,7 +455,7 @@ returnResponse:
                 Select Case p.Name.ToLower
                     Case "error", "faultcode"
                     Case Else
-                        Dim pollMessageId As String = GetRandomString(6, RamdomType.NumericString)
+                        Dim pollMessageId As String = GetRandomString(6, RamdomType.NUMERIC)
                         ResponsePoll( _
                             URLParams, _
                             profileLicensingEnabled, _

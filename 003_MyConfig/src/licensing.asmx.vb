@@ -139,7 +139,7 @@ Public Class Global_services_licensing
 
 
                 If result.Exception Is Nothing Then
-                    Dim tableName = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.Licensing_LicenseCodes)
+                    Dim tableName = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes)
                     Dim where = "LENGTH(ShopInvoiceGUID)>0"
                     If Not importAll Then
                         where &= " AND LENGTH(ShopInvoiceGUID)>0 AND CustomerNumber IN (4060000, 4330871, 4163872, 4162784, 4339609, 4162217)"
@@ -150,7 +150,7 @@ Public Class Global_services_licensing
                     Dim licenseKeys As New ArrayList(licenseCodes.Select(Function(x As AutoprovSharedLibs.Structures.LicenseCode) x.LicenseKey).ToArray)
 
                     Dim whereField = String.Format("LicenseKey IN ({0})", HelpersObnorelPublic.Common.ArrayToString(licenseKeys, ",", "'", "'"))
-                    Dim dtLicenseCodesPhoneIDs As DataTable = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.Licensing_LicenseCodePhoneIDs), whereField, "")
+                    Dim dtLicenseCodesPhoneIDs As DataTable = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_phoneids), whereField, "")
                     Dim licenseCodesPhoneIDs As List(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)(dtLicenseCodesPhoneIDs)
 
                     For Each lc In licenseCodes

@@ -6,8 +6,8 @@ Imports HelpersObnorelPublic
 Imports AutoprovConsts
 Imports HelpersLicensing_2015
 Imports v2017 = AutoprovLibs.v2017.Cloud.Response_Licensing.License
-Imports _responses = HelpersLicensing_2015.structures.HandlerResponse
-Imports _requests = HelpersLicensing_2015.structures.HandlerRequest
+Imports _responses = MyConfig.HelpersLicensing_2015.structures.HandlerResponse
+Imports _requests = MyConfig.HelpersLicensing_2015.structures.HandlerRequest
 
 Imports System
 

@@ -2,7 +2,7 @@ Imports System.Web
 Imports HelpersAutoprov
 Imports HelpersLicensing_2015
 Imports AutoprovLibs.v2017.Cloud
-Imports _requests = HelpersLicensing_2015.structures.HandlerRequest
+Imports _requests = MyConfig.HelpersLicensing_2015.structures.HandlerRequest
 
 Public Class license_register_phone
     Implements System.Web.IHttpHandler
@@ -122,7 +122,7 @@ Public Class license_register_phone
 
                 If (useLicCode) Then
                     action.RegisterPhone(ninja_license_code, urlParams.LicID)
-                    HelpersLicensing_2015.Response.DoResponse(qResult, urlParams, ninja_license_code, Response_Licensing.License.ActionType.RegisterPhone, True, errApr)
+                    HelpersLicensing_2015.Response.DoResponse(qResult, urlParams, ninja_license_code, Response_Licensing.License.ActionType.Registration, True, errApr)
                 Else
                     Dim licenceDate As Date = CDate(IIf(_license.customerGUID = "6147583a1be845a5b015058a12f2844c", Now, ninja_license_code.LicenseDate))
                     Dim EnableP2PEncryption As Boolean = CheckEnableP2PEncryption(ninja_license_code.ShopCustomerGUID, ninja_license_code.ShopInvoiceGUID, ninja_license_code.ShopArticleGUID)

@@ -8,8 +8,8 @@ Imports AutoprovConsts
 Imports AutoprovLibs
 Imports HelpersLicensing_2015
 Imports v2017 = AutoprovLibs.v2017.Cloud.Response_Licensing.License
-Imports _responses = HelpersLicensing_2015.structures.HandlerResponse
-Imports _requests = HelpersLicensing_2015.structures.HandlerRequest
+Imports _responses = MyConfig.HelpersLicensing_2015.structures.HandlerResponse
+Imports _requests = MyConfig.HelpersLicensing_2015.structures.HandlerRequest
 
 
 Imports System
@@ -55,7 +55,7 @@ Public Class license_unregister_phone
                 Dim ninja_license_code = _autoprov.GetJugglerKey(dataIn.LicenseKey, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID)
 
                 responseStatus = action.UnregisterPhone(ninja_license_code, urlParams.LicID)
-                HelpersLicensing_2015.Response.DoResponse(responseStatus, urlParams, ninja_license_code, v2017.ActionType.UnRegisterPhone, False, errApr)
+                HelpersLicensing_2015.Response.DoResponse(responseStatus, urlParams, ninja_license_code, v2017.ActionType.Unregistration, False, errApr)
             Else
                 If (urlParams.BrandID = 12 Or urlParams.BrandID = 652) Then
                     dataIn.CustomerNumber = "00000000"

@@ -1,0 +1,1 @@
+<%@ WebHandler Class="license_activate_new_trial" %>

@@ -1,0 +1,1 @@
+<%@ WebHandler Class="license_dalmetro_get_status" %>

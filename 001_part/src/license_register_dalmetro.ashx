@@ -1,0 +1,1 @@
+<%@ WebHandler Class="license_register_dalmetro" %>
