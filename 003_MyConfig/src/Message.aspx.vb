@@ -69,7 +69,7 @@ Partial Public Class Global_pages
                 titleBody = Web.HttpUtility.HtmlEncode(titleBody)
 
                 sb.Append(front)
-                sb.AppendFormat("""{0}""{1}", titleBody, "/>")
+                sb.AppendFormat("""{0}""", titleBody)
             End If
             If message > "" AndAlso message.IndexOf("<MsgBody Value=") > -1 Then
                 Dim front As String = Left(message, message.IndexOf("<MsgBody Value=") + "<MsgBody Value=".Length)
@@ -86,7 +86,7 @@ Partial Public Class Global_pages
                 titleBody = Web.HttpUtility.HtmlEncode(titleBody)
 
                 sb.Append(front)
-                sb.AppendFormat("""{0}""{1}", titleBody, "/>")
+                sb.AppendFormat("""{0}""", titleBody)
             End If
             sb.Append(message)
             cleanMessageTitleAndBody = sb.ToString
