@@ -418,11 +418,16 @@ Namespace HelpersAutoprov
             Return result
         End Function
 
-        ''' <summary>The profile of the scheme from the application's cache (loaded when missing), or Nothing.</summary>
+        ''' <summary>The profile of the scheme from the application's cache, loaded anew once when the scheme isn't in it; Nothing when there is none.</summary>
         Public Shared Function GetProfile(schemeGUID As String) As AutoprovProfile
-            Application.SetApplicationGlobalVariable("AppVarName_Profiles", False)
-            Dim profiles As List(Of AutoprovProfile) = HttpContext.Current.Application("AppVarName_Profiles")
-            Return profiles.Find(Function(x) String.Equals(x.Scheme.GUID, schemeGUID, StringComparison.OrdinalIgnoreCase))
+            Dim result As AutoprovProfile = Nothing
+            For Each reload As Boolean In {False, True}
+                Application.SetApplicationGlobalVariable("AppVarName_Profiles", reload)
+                Dim profiles As List(Of AutoprovProfile) = HttpContext.Current.Application("AppVarName_Profiles")
+                result = profiles.Find(Function(x) String.Equals(x.Scheme.GUID, schemeGUID, StringComparison.OrdinalIgnoreCase))
+                If result IsNot Nothing Then Exit For
+            Next
+            Return result
         End Function
 
     End Class
