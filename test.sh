@@ -6,9 +6,20 @@ ROOT=$(cd "$(dirname "$0")" && pwd)
 cd "$ROOT"
 mkdir -p .run
 
+# The tests' own pages (tests/*.aspx, their code in tests.dll) are served by the site for the run.
+SITE=001_part/src
+dotnet build Backend.slnx -nologo -clp:ErrorsOnly || exit 1
+PAGES=$(cd tests && ls *.aspx 2> /dev/null)
+for f in $PAGES; do cp "tests/$f" "$SITE/$f"; done
+cp tests/bin/tests.dll tests/bin/xunit.*.dll "$SITE/bin/"
+
 bash ./start.sh > .run/start.log 2>&1 &
 START=$!
-stop() { kill "$START" 2> /dev/null; wait "$START" 2> /dev/null; }
+stop() {
+  kill "$START" 2> /dev/null; wait "$START" 2> /dev/null
+  for f in $PAGES; do rm -f "$SITE/$f"; done
+  rm -f "$SITE"/bin/tests.dll "$SITE"/bin/xunit.*.dll
+}
 trap stop EXIT
 
 until grep -q '^site on' .run/start.log; do
