@@ -355,7 +355,7 @@ Namespace HelpersAutoprov
 
         ''' <summary>
         ''' The key file: the template's parameters (APR text) with the given ones set over them, the
-        ''' given ones first, as UTF-8. When the template can't be read, message carries the error and
+        ''' given ones first and one \SkipList holding both lists, as UTF-8. When the template can't be read, message carries the error and
         ''' the answer is Nothing.
         ''' </summary>
         Public Shared Function GenerateKeyBuffer(ByRef message As String, iv As Integer, templatePath As String, params As String, dataProtection As String) As Byte()
@@ -368,9 +368,10 @@ Namespace HelpersAutoprov
             End Try
             Dim result As List(Of PhoneParams.AprParam) = PhoneParams.ParseAprParams(params)
             For Each p As PhoneParams.AprParam In PhoneParams.ParseAprParams(template)
-                If result.Find(Function(x) String.Equals(x.Name, p.Name, StringComparison.OrdinalIgnoreCase)) Is Nothing Then result.Add(p)
+                If p.Name.Equals("\SkipList", StringComparison.OrdinalIgnoreCase) OrElse
+                   result.Find(Function(x) String.Equals(x.Name, p.Name, StringComparison.OrdinalIgnoreCase)) Is Nothing Then result.Add(p)
             Next
-            Return Encoding.UTF8.GetBytes(PhoneParams.SerializeAprParams(result))
+            Return Encoding.UTF8.GetBytes(HelpersAutoprov.Params.ReorderAndConcatSkipList(PhoneParams.SerializeAprParams(result)))
         End Function
 
     End Class

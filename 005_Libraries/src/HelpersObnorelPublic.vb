@@ -172,6 +172,11 @@ Namespace HelpersObnorelPublic
             Return ExecuteCommand("DELETE FROM " & tableName)
         End Function
 
+        ''' <summary>The value's parameter; the column's default for Nothing.</summary>
+        Private Shared Function Mark(field As FieldValue, index As Integer) As String
+            Return If(field.Value Is Nothing, "DEFAULT", "@p" & index)
+        End Function
+
         ''' <summary>
         ''' Updates the row whose keyField holds keyValue, and inserts one when there is none: with
         ''' keyValue as its key, or a new GUID when keyValue is empty. Errors answer False; with
@@ -191,7 +196,7 @@ Namespace HelpersObnorelPublic
                                 If values.Count = 0 Then Return True
                                 Dim assignments As New List(Of String)
                                 For i As Integer = 0 To values.Count - 1
-                                    assignments.Add(String.Format("`{0}`=@p{1}", values(i).FieldName, i))
+                                    assignments.Add(String.Format("`{0}`={1}", values(i).FieldName, Mark(values(i), i)))
                                 Next
                                 Dim sql As String = String.Format("UPDATE {0} SET {1} WHERE `{2}`=@p{3}", tableName, String.Join(", ", assignments), keyField, values.Count)
                                 Using update = NewCommand(con, sql, values.Concat({New FieldValue(keyField, key)}))
@@ -206,7 +211,7 @@ Namespace HelpersObnorelPublic
                     Dim marks As New List(Of String)
                     For i As Integer = 0 To values.Count - 1
                         names.Add("`" & values(i).FieldName & "`")
-                        marks.Add("@p" & i)
+                        marks.Add(Mark(values(i), i))
                     Next
                     Using cmd = NewCommand(con, String.Format("INSERT INTO {0} ({1}) VALUES ({2})", tableName, String.Join(", ", names), String.Join(", ", marks)), values)
                         Return cmd.ExecuteNonQuery() > 0
