@@ -462,8 +462,8 @@ Namespace HelpersObnorelPublic
                 .ContentType = "text/html"
                 .Charset = "utf-8"
                 .Write(text)
-                .End()
             End With
+            HttpContext.Current.ApplicationInstance.CompleteRequest()
         End Sub
 
         ''' <summary>POSTs data to url; the answer's bytes, status and any exception come back ByRef.</summary>
