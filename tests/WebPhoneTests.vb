@@ -13,8 +13,7 @@ Public Class WebPhoneTests
         Exec("INSERT INTO web_phone_api_users (GUID, isActive, settings) VALUES (?, 1, ?)", id,
              "<root><sip><System><InputAudioDeviceName>Old</InputAudioDeviceName><Other>keep</Other></System></sip></root>")
         Dim newXml = "<root><sip><System><InputAudioDeviceName>Mic</InputAudioDeviceName><OutputAudioDeviceName>Spk</OutputAudioDeviceName><Other>drop</Other></System></sip></root>"
-        ' the page URL-decodes the value that the query string gives it: the XML is encoded twice in the URL
-        Dim url = "webphoneapi.aspx?type=save_settings_audio&guid=" & id & "&settings=" & Uri.EscapeDataString(Uri.EscapeDataString(newXml))
+        Dim url = "webphoneapi.aspx?type=save_settings_audio&guid=" & id & "&settings=" & Uri.EscapeDataString(newXml)
         Dim r = GetPage(url & "&retObj=cfg")
         Assert.Equal("var cfg = {""saved"":true};", r.Body)
         Assert.StartsWith("text/javascript", r.Headers("Content-Type"))
