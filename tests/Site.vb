@@ -1,5 +1,7 @@
 ' Helpers for the tests: HTTP against the started site, SQL against its MariaDB, and the rows
-' and files of a configuration scheme.
+' and files of a configuration scheme. The tests share one database: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class Reply
     Public Status As Integer
     Public Body As String
