@@ -110,8 +110,10 @@ Namespace AutoprovLibs.v1
                 Return ResponseStatus.Failure_Max_number_of_licenses_reached
             End Function
 
+            ''' <summary>Registers the phone on the key; the key's phone list follows (the XML answer counts it).</summary>
             Public Function RegPhone(key As JugglerKey, licid As String) As Boolean
-                Return RegPhone("", key.LicenseKey, licid, False)
+                RegPhone = RegPhone("", key.LicenseKey, licid, False)
+                key.PhoneIDs = GetJugglerKey(key.LicenseKey, licid, "", "").PhoneIDs
             End Function
 
             ''' <summary>Registers the phone (status 0) on its row (phoneIdGUID, else the key's row of that phone), or on a new row; setInitiated restarts its creation date.</summary>
@@ -124,7 +126,8 @@ Namespace AutoprovLibs.v1
             End Function
 
             Public Function UnregisterPhone(key As JugglerKey, licid As String) As ResponseStatus
-                Return UnregisterPhone(key.LicenseKey, licid, "", "")
+                UnregisterPhone = UnregisterPhone(key.LicenseKey, licid, "", "")
+                key.PhoneIDs = GetJugglerKey(key.LicenseKey, licid, "", "").PhoneIDs
             End Function
 
             ''' <summary>Sets the phone's registered row on the key to unregistered (status 1).</summary>
