@@ -84,8 +84,14 @@ Namespace HelpersObnorelPublic
             End Using
         End Function
 
+        ''' <summary>The rows of the statement; a statement the server refuses gives no rows (and a line in the log).</summary>
         Public Shared Function GetDataTable(sql As Object) As DataTable
-            Return Query(sql.ToString())
+            Try
+                Return Query(sql.ToString())
+            Catch ex As MySqlException
+                HelpersAutoprov.Log.WriteLog("SQL2.GetDataTable", ex.Message)
+                Return New DataTable()
+            End Try
         End Function
 
         Public Shared Function GetDataRow(sql As Object) As DataRow
@@ -191,7 +197,7 @@ Namespace HelpersObnorelPublic
                                 If values.Count = 0 Then Return True
                                 Dim assignments As New List(Of String)
                                 For i As Integer = 0 To values.Count - 1
-                                    assignments.Add(String.Format("`{0}`=@p{1}", values(i).FieldName, i))
+                                    assignments.Add(String.Format("`{0}`={1}", values(i).FieldName, Mark(values(i), i)))
                                 Next
                                 Dim sql As String = String.Format("UPDATE {0} SET {1} WHERE `{2}`=@p{3}", tableName, String.Join(", ", assignments), keyField, values.Count)
                                 Using update = NewCommand(con, sql, values.Concat({New FieldValue(keyField, key)}))
@@ -206,7 +212,7 @@ Namespace HelpersObnorelPublic
                     Dim marks As New List(Of String)
                     For i As Integer = 0 To values.Count - 1
                         names.Add("`" & values(i).FieldName & "`")
-                        marks.Add("@p" & i)
+                        marks.Add(Mark(values(i), i))
                     Next
                     Using cmd = NewCommand(con, String.Format("INSERT INTO {0} ({1}) VALUES ({2})", tableName, String.Join(", ", names), String.Join(", ", marks)), values)
                         Return cmd.ExecuteNonQuery() > 0
@@ -216,6 +222,11 @@ Namespace HelpersObnorelPublic
                 If writeErrorLog Then HelpersAutoprov.Log.WriteLog("SQL2.SaveRow " & tableName, ex.Message)
                 Return False
             End Try
+        End Function
+
+        ' A value left Nothing writes the column's default (DBNull writes NULL).
+        Private Shared Function Mark(field As FieldValue, i As Integer) As String
+            Return If(field.Value Is Nothing, "DEFAULT", "@p" & i)
         End Function
 
         ''' <summary>Saves each row as SaveRow does, keyed by its keyField value; rowsAffected counts the rows saved.</summary>
@@ -348,12 +359,23 @@ Namespace HelpersObnorelPublic
             End Try
         End Function
 
+        ''' <summary>The tables as JSON with their XML schema beside them ({"Schema": …, "Tables": …}), so that columns keep their types (bytes, dates …).</summary>
         Public Shared Function SerializeDataset(DS As DataSet, encrypt As Boolean, key As String) As Byte()
-            Return SerializeObject(DS, encrypt, key)
+            Return SerializeObject(New With {.Schema = DS.GetXmlSchema(), .Tables = DS}, encrypt, key)
         End Function
 
         Public Shared Function DeserializeDataset(data As Byte(), encrypt As Boolean, key As String) As DataSet
-            Return DeserializeObject(Of DataSet)(data, encrypt, key)
+            Dim obj As Linq.JObject = DeserializeObject(Of Linq.JObject)(data, encrypt, key)
+            If obj Is Nothing Then Return Nothing
+            Dim DS As New DataSet()
+            DS.ReadXmlSchema(New StringReader(obj.Value(Of String)("Schema")))
+            For Each table As Linq.JProperty In obj("Tables").Children()
+                Using reader = table.Value.CreateReader()
+                    reader.Read()
+                    Call New Converters.DataTableConverter().ReadJson(reader, GetType(DataTable), DS.Tables(table.Name), JsonSerializer.CreateDefault())
+                End Using
+            Next
+            Return DS
         End Function
 
         Friend Shared Sub SetMember(obj As Object, name As String, value As Object)
