@@ -84,8 +84,14 @@ Namespace HelpersObnorelPublic
             End Using
         End Function
 
+        ''' <summary>The rows of the statement; a statement the server refuses gives no rows (and a line in the log).</summary>
         Public Shared Function GetDataTable(sql As Object) As DataTable
-            Return Query(sql.ToString())
+            Try
+                Return Query(sql.ToString())
+            Catch ex As MySqlException
+                HelpersAutoprov.Log.WriteLog("SQL2.GetDataTable", ex.Message)
+                Return New DataTable()
+            End Try
         End Function
 
         Public Shared Function GetDataRow(sql As Object) As DataRow
@@ -223,6 +229,11 @@ Namespace HelpersObnorelPublic
             End Try
         End Function
 
+        ' A value left Nothing writes the column's default (DBNull writes NULL).
+        Private Shared Function Mark(field As FieldValue, i As Integer) As String
+            Return If(field.Value Is Nothing, "DEFAULT", "@p" & i)
+        End Function
+
         ''' <summary>Saves each row as SaveRow does, keyed by its keyField value; rowsAffected counts the rows saved.</summary>
         Public Shared Function SaveMultiRows(tableName As String, rows As List(Of List(Of FieldValue)), keyField As String, keyType As Type, ByRef rowsAffected As Integer) As Boolean
             rowsAffected = 0
@@ -353,12 +364,23 @@ Namespace HelpersObnorelPublic
             End Try
         End Function
 
+        ''' <summary>The tables as JSON with their XML schema beside them ({"Schema": …, "Tables": …}), so that columns keep their types (bytes, dates …).</summary>
         Public Shared Function SerializeDataset(DS As DataSet, encrypt As Boolean, key As String) As Byte()
-            Return SerializeObject(DS, encrypt, key)
+            Return SerializeObject(New With {.Schema = DS.GetXmlSchema(), .Tables = DS}, encrypt, key)
         End Function
 
         Public Shared Function DeserializeDataset(data As Byte(), encrypt As Boolean, key As String) As DataSet
-            Return DeserializeObject(Of DataSet)(data, encrypt, key)
+            Dim obj As Linq.JObject = DeserializeObject(Of Linq.JObject)(data, encrypt, key)
+            If obj Is Nothing Then Return Nothing
+            Dim DS As New DataSet()
+            DS.ReadXmlSchema(New StringReader(obj.Value(Of String)("Schema")))
+            For Each table As Linq.JProperty In obj("Tables").Children()
+                Using reader = table.Value.CreateReader()
+                    reader.Read()
+                    Call New Converters.DataTableConverter().ReadJson(reader, GetType(DataTable), DS.Tables(table.Name), JsonSerializer.CreateDefault())
+                End Using
+            Next
+            Return DS
         End Function
 
         Friend Shared Sub SetMember(obj As Object, name As String, value As Object)
