@@ -229,11 +229,6 @@ Namespace HelpersObnorelPublic
             End Try
         End Function
 
-        ' A value left Nothing writes the column's default (DBNull writes NULL).
-        Private Shared Function Mark(field As FieldValue, i As Integer) As String
-            Return If(field.Value Is Nothing, "DEFAULT", "@p" & i)
-        End Function
-
         ''' <summary>Saves each row as SaveRow does, keyed by its keyField value; rowsAffected counts the rows saved.</summary>
         Public Shared Function SaveMultiRows(tableName As String, rows As List(Of List(Of FieldValue)), keyField As String, keyType As Type, ByRef rowsAffected As Integer) As Boolean
             rowsAffected = 0
