@@ -370,7 +370,7 @@ Partial Public Class Queries2
             sql.Append(" AND Deleted=0")
             Select Case SQL2.GetDbType()
                 Case SQL2.dbTypes.MySql
-                    sql.AppendFormat(" AND (YEAR(ValidUntil)>1899 OR ValidUntil>'{0}')", HelpersObnorelPublic.Common.MySqlDate(Today.AddDays(-1), False))
+                    sql.AppendFormat(" AND (YEAR(ValidUntil)=1899 OR ValidUntil>'{0}')", HelpersObnorelPublic.Common.MySqlDate(Today.AddDays(-1), False))
                 Case SQL2.dbTypes.OleDb
                     sql.AppendFormat(" AND (ValidUntil=#{0}# OR ValidUntil>#{1}#)", HelpersObnorelPublic.Common.OleDbDate(New Date(1899, 12, 31), False), HelpersObnorelPublic.Common.OleDbDate(Today.AddDays(-1), False))
                 Case SQL2.dbTypes.sqLite

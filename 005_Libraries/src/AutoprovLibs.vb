@@ -230,7 +230,7 @@ Namespace AutoprovLibs.v2
                 SecureCrypt = query("sc") = "1"
                 LICID = If(query("lic"), "")
                 If SecureCrypt Then LICID = HelpersAutoprov.HelpersNinjaTools.DecryptString(LICID.Replace(" ", "+"), saltKey)
-                Integer.TryParse(query("lcid"), LCID)
+                If IsNumeric(query("lcid")) Then LCID = CInt(query("lcid"))
                 SchemeGUID = If(query("sch"), "")
                 AccountGUID = If(query("acc"), "")
                 LicenseKey = If(query("aid"), "")
