@@ -595,23 +595,20 @@ Namespace HelpersAutoprov
 
         Public Class PollReload
             Public Shared Function GetPollReload(schemeGUID As String, groupGUID As String, accountGUID As String) As DBRows.poll_reload
-                Dim DT As DataTable = SQL2.Query("SELECT T.* FROM ninja_poll_action AS T WHERE T.PollActionID>'' AND T.PollDateLimit>NOW() AND" & PollTargets.Condition & " ORDER BY T.CreatedDate DESC LIMIT 1", schemeGUID, If(groupGUID, ""), If(accountGUID, ""))
-                Return Data.DataRowToGeneric(Of DBRows.poll_reload)(If(DT.Rows.Count > 0, DT.Rows(0), Nothing))
+                Return Data.DataRowToGeneric(Of DBRows.poll_reload)(SQL2.QueryRow("SELECT T.* FROM ninja_poll_action AS T WHERE T.PollActionID>'' AND T.PollDateLimit>NOW() AND" & PollTargets.Condition & " ORDER BY T.CreatedDate DESC LIMIT 1", schemeGUID, If(groupGUID, ""), If(accountGUID, "")))
             End Function
         End Class
 
         Public Class PollMessage
             Public Shared Function GetPollMessage(schemeGUID As String, groupGUID As String, accountGUID As String) As DBRows.poll_message_extended
-                Dim DT As DataTable = SQL2.Query("SELECT ME.*, T.PollMessageID FROM ninja_poll_message AS T JOIN ninja_messages_editor AS ME ON ME.GUID=T.MessageEditorGUID WHERE T.PollMessageID>'' AND T.MessageDateLimit>NOW() AND" & PollTargets.Condition & " ORDER BY T.CreatedDate ASC LIMIT 1", schemeGUID, If(groupGUID, ""), If(accountGUID, ""))
-                Return Data.DataRowToGeneric(Of DBRows.poll_message_extended)(If(DT.Rows.Count > 0, DT.Rows(0), Nothing))
+                Return Data.DataRowToGeneric(Of DBRows.poll_message_extended)(SQL2.QueryRow("SELECT ME.*, T.PollMessageID FROM ninja_poll_message AS T JOIN ninja_messages_editor AS ME ON ME.GUID=T.MessageEditorGUID WHERE T.PollMessageID>'' AND T.MessageDateLimit>NOW() AND" & PollTargets.Condition & " ORDER BY T.CreatedDate ASC LIMIT 1", schemeGUID, If(groupGUID, ""), If(accountGUID, "")))
             End Function
         End Class
 
         Public Class Licensing
 
             Public Shared Function GetPhoneStatusOnPoll(schemeGUID As String, parentTagStr As String, licenseKey As String, licid As String) As DBRows.LicenseKeyStatusFromPoll
-                Dim DT As DataTable = SQL2.Query("SELECT C.LicenseKey, C.IsActive, C.ValidUntil, C.LicenseDate, IFNULL(P.PhoneStatus, 1) AS PhoneStatus FROM ninja_keys_license_codes AS C LEFT JOIN ninja_keys_license_codes_phoneids AS P ON P.LicenseKey=C.LicenseKey AND P.PhoneId=@p1 WHERE C.LicenseKey=@p0 LIMIT 1", licenseKey, licid)
-                Return Data.DataRowToGeneric(Of DBRows.LicenseKeyStatusFromPoll)(If(DT.Rows.Count > 0, DT.Rows(0), Nothing))
+                Return Data.DataRowToGeneric(Of DBRows.LicenseKeyStatusFromPoll)(SQL2.QueryRow("SELECT C.LicenseKey, C.IsActive, C.ValidUntil, C.LicenseDate, IFNULL(P.PhoneStatus, 1) AS PhoneStatus FROM ninja_keys_license_codes AS C LEFT JOIN ninja_keys_license_codes_phoneids AS P ON P.LicenseKey=C.LicenseKey AND P.PhoneId=@p1 WHERE C.LicenseKey=@p0 LIMIT 1", licenseKey, licid))
             End Function
 
             Public Shared Function Save_logs_poll_force_demo(licenseKey As String, licid As String, schemeGUID As String, parentTagStr As String, reason As AutoprovLibs.v2.Enums.ForceDemoReason, syncSuccessful As Boolean, request As String) As Boolean

@@ -77,6 +77,12 @@ Namespace HelpersObnorelPublic
             End Using
         End Function
 
+        ''' <summary>The first row of Query, or Nothing.</summary>
+        Friend Shared Function QueryRow(sql As String, ParamArray values() As Object) As DataRow
+            Dim DT As DataTable = Query(sql, values)
+            Return If(DT.Rows.Count > 0, DT.Rows(0), Nothing)
+        End Function
+
         ''' <summary>Runs a statement whose values @p0, @p1 … are given in order; answers the rows it matched.</summary>
         Friend Shared Function Execute(sql As String, ParamArray values() As Object) As Integer
             Using con = OpenConnection(), cmd = NewCommand(con, sql, values.Select(Function(v) New FieldValue("", v)))
@@ -155,8 +161,7 @@ Namespace HelpersObnorelPublic
 
         ''' <summary>The first row whose keyField holds keyValue, or Nothing.</summary>
         Public Shared Function SELECT_ROW_FROM_TABLE(tableName As String, keyValue As String, keyField As String, orderBy As String) As DataRow
-            Dim DT As DataTable = Query(String.Format("SELECT * FROM {0} WHERE {1}=@p0{2} LIMIT 1", tableName, keyField, If(orderBy > "", " ORDER BY " & orderBy, "")), keyValue)
-            Return If(DT.Rows.Count > 0, DT.Rows(0), Nothing)
+            Return QueryRow(String.Format("SELECT * FROM {0} WHERE {1}=@p0{2} LIMIT 1", tableName, keyField, If(orderBy > "", " ORDER BY " & orderBy, "")), keyValue)
         End Function
 
         ''' <summary>The field of the first row that meets the condition, as valueType; its default when there is none.</summary>
