@@ -20,11 +20,9 @@ Namespace AutoprovLibs.v1
     ''' <summary>Licence keys and the phones registered on them (ninja_keys_license_codes, _phoneids, _params).</summary>
     Public Class KeysLicense
 
-        Private ReadOnly pTrialDays As Integer
         Private ReadOnly pSeed As String
 
         Public Sub New(trialDays As Integer, seed As String, tableCodes As String, tablePhoneIds As String, tableLogs As String)
-            pTrialDays = trialDays
             pSeed = seed
         End Sub
 
@@ -77,10 +75,10 @@ Namespace AutoprovLibs.v1
 
             ''' <summary>The key with its phones and parameters; an empty key when there is none (of that scheme and customer, when given).</summary>
             Public Function GetJugglerKey(licenseKey As String, schemeGUID As String, customerNumber As String, licid As String, licidLeft As String, previousLicid As String) As JugglerKey
-                Dim DT As DataTable = SQL2.Query("SELECT * FROM ninja_keys_license_codes WHERE LicenseKey=@p0 AND LicenseKey>'' AND (@p1='' OR SchemeGUID=@p1) AND (@p2='' OR CustomerNumber=@p2) LIMIT 1",
+                Dim R As DataRow = SQL2.QueryRow("SELECT * FROM ninja_keys_license_codes WHERE LicenseKey=@p0 AND LicenseKey>'' AND (@p1='' OR SchemeGUID=@p1) AND (@p2='' OR CustomerNumber=@p2) LIMIT 1",
                                                  If(licenseKey, ""), If(schemeGUID, ""), If(customerNumber, ""))
-                If DT.Rows.Count = 0 Then Return New JugglerKey()
-                Dim key As JugglerKey = Data.DataRowToGeneric(Of JugglerKey)(DT.Rows(0))
+                If R Is Nothing Then Return New JugglerKey()
+                Dim key As JugglerKey = Data.DataRowToGeneric(Of JugglerKey)(R)
                 key.LicenseCounterOrig = key.LicenseCounter
                 key.PhoneIDs = Data.DataTableToList(Of JugglerKey.JugglerKeyPhoneID)(SQL2.Query("SELECT * FROM ninja_keys_license_codes_phoneids WHERE LicenseKey=@p0", key.LicenseKey))
                 key.Params = Data.DataTableToList(Of v2.libParams.AprParam)(SQL2.Query("SELECT Name, Value FROM ninja_keys_license_codes_params WHERE LicenseKey=@p0", key.LicenseKey))
