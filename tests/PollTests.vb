@@ -59,12 +59,21 @@ Public Class PollTests
         Assert.Equal({"Reload", "A7", "M9"}, {cmd.@Value, cmd.@ActionID, cmd.@MessageID})
         Assert.Equal({"300", "TopRight", "R3LDvMOfZQ=="}, {cmd.<Message>.@Width, cmd.<Message>.@Position, cmd.<Message>.Value})
     End Sub
+
+    <Fact>
+    Public Sub SchemePolledByItsPhoneIdAnswersAndRecordsUnderItsGUID()
+        Dim phoneId = NewId(), sch = NewPollScheme(1, phoneId:=phoneId), lic = NewId()
+        Exec("INSERT INTO ninja_poll_action (GUID, SchemeGUID, PollActionID, PollDateLimit) VALUES (?, ?, 'RELOAD-P', NOW() + INTERVAL 1 DAY)", NewId(), sch)
+        Dim cmd = XDocument.Parse(GetPage($"poll.aspx?lic={lic}&lcid=1033&sch={phoneId}&acc=&aid=---ActivationID---").Body).Root.<Command>.Single()
+        Assert.Equal({"Reload", "RELOAD-P"}, {cmd.@Value, cmd.@ActionID})
+        Assert.Equal(1, Rows("SELECT * FROM ninja_polls WHERE LICID=? AND SchemeGUID=?", lic, sch).Rows.Count)
+    End Sub
 End Class
 
 Public Module PollSite
-    Public Function NewPollScheme(pollIndex As Integer, Optional maxLicences As Integer = 0, Optional active As Integer = 1, Optional validUntil As String = "1899-12-31") As String
+    Public Function NewPollScheme(pollIndex As Integer, Optional maxLicences As Integer = 0, Optional active As Integer = 1, Optional validUntil As String = "1899-12-31", Optional phoneId As String = Nothing) As String
         Dim id = NewId()
-        Exec("INSERT INTO ninja_schemes (GUID, phoneId, pollIndex, maxLicences, pollTimer, active, ValidUntil) VALUES (?, ?, ?, ?, 600, ?, ?)", id, id, pollIndex, maxLicences, active, validUntil)
+        Exec("INSERT INTO ninja_schemes (GUID, phoneId, pollIndex, maxLicences, pollTimer, active, ValidUntil) VALUES (?, ?, ?, ?, 600, ?, ?)", id, If(phoneId, id), pollIndex, maxLicences, active, validUntil)
         Return id
     End Function
 End Module

@@ -235,7 +235,8 @@ Namespace AutoprovLibs.v2
                 IsDemo = query("isdemo") = "1"
                 ACSUsername = If(query("acs_username"), "")
                 ACSPassword = If(query("acs_password"), "")
-                If SchemeGUID > "" Then Profile = HelpersAutoprov.Profiles.GetProfile(SchemeGUID)
+                If SchemeGUID > "" Then Profile = HelpersAutoprov.Profiles.GetProfile(SchemeGUID, True)
+                If Profile IsNot Nothing Then SchemeGUID = Profile.Scheme.GUID
             End Sub
         End Class
     End Namespace

@@ -419,13 +419,14 @@ Namespace HelpersAutoprov
             Return result
         End Function
 
-        ''' <summary>The profile of the scheme from the application's cache, loaded anew once when the scheme isn't in it; Nothing when there is none.</summary>
-        Public Shared Function GetProfile(schemeGUID As String) As AutoprovProfile
+        ''' <summary>The profile of the scheme from the application's cache (byPhoneId: the scheme with that GUID, or the active one with that phoneId, as Queries2.XWCG.getScheme finds it), loaded anew once when the scheme isn't in it; Nothing when there is none.</summary>
+        Public Shared Function GetProfile(schemeGUID As String, Optional byPhoneId As Boolean = False) As AutoprovProfile
             Dim result As AutoprovProfile = Nothing
             For Each reload As Boolean In {False, True}
                 Application.SetApplicationGlobalVariable("AppVarName_Profiles", reload)
                 Dim profiles As List(Of AutoprovProfile) = HttpContext.Current.Application("AppVarName_Profiles")
-                result = profiles.Find(Function(x) String.Equals(x.Scheme.GUID, schemeGUID, StringComparison.OrdinalIgnoreCase))
+                result = profiles.Find(Function(x) String.Equals(x.Scheme.GUID, schemeGUID, StringComparison.OrdinalIgnoreCase) OrElse
+                                                 (byPhoneId AndAlso x.Scheme.active AndAlso String.Equals(x.Scheme.phoneId, schemeGUID, StringComparison.OrdinalIgnoreCase)))
                 If result IsNot Nothing Then Exit For
             Next
             Return result
