@@ -32,6 +32,14 @@ Public Class KeyPageTests
     End Sub
 
     <Fact>
+    Public Sub SchemeIsFoundByAPhoneIdWithAnApostrophe()
+        Dim scheme = NewScheme("\A\B=named")
+        Dim phoneId = "Anna's-phone-" & scheme
+        Exec("UPDATE ninja_schemes SET phoneId=? WHERE GUID=?", phoneId, scheme)
+        Assert.Contains("\A\B=named", Entries(GetPage($"AutoprovKeyPage.aspx?id={Uri.EscapeDataString(phoneId)}&lic={NewId()}&lcid=1033")))
+    End Sub
+
+    <Fact>
     Public Sub EchoShowsTheParameterListing()
         Dim scheme = NewScheme("\A\B=scheme")
         Dim r = GetPage($"AutoprovKeyPage.aspx?id={scheme}&lic={NewId()}&lcid=1033&echo=1")

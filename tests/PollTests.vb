@@ -12,6 +12,10 @@ Public Class PollTests
         Assert.Empty(root.<Errors>)
         Assert.Equal(1031, CInt(Rows("SELECT LCID FROM ninja_polls WHERE LICID=? AND SchemeGUID=?", lic, sch).Rows(0)(0)))
         Assert.Equal(1, Rows("SELECT * FROM ninja_polls_incoming WHERE LICID=? AND SchemeGUID=?", lic, sch).Rows.Count)
+
+        Dim named = "Anna's phone " & NewId()
+        GetPage("poll.aspx?lic=" & Uri.EscapeDataString(named) & "&lcid=1033&sch=" & sch)
+        Assert.Equal(1, Rows("SELECT * FROM ninja_polls WHERE LICID=? AND SchemeGUID=?", named, sch).Rows.Count)
     End Sub
 
     <Fact>

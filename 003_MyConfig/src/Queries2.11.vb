@@ -13,9 +13,9 @@ Partial Public Class Queries2
             End If
 
             Dim tableName As String = AutoprovDB.GetTableName(dbTables.ninja_files)
-            Dim condition As String = String.Format("SchemeGUID='{0}'", schemeGUID)
+            Dim condition As String = "SchemeGUID=@p0"
 
-            Return SQL2.SELECT_FROM_TABLE(tableName, fieldNames, "FileName", SQL2.OrderBY.ASC, condition, 0)
+            Return SQL2.SELECT_FROM_TABLE(tableName, fieldNames, "FileName", SQL2.OrderBY.ASC, condition, 0, schemeGUID)
         End Function
     End Class
 End Class

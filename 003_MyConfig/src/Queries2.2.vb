@@ -44,9 +44,9 @@ Partial Public Class Queries2
 
         Public Shared Function getScheme(phoneId As String) As DataRow
             Dim tableName As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
-            Dim condition As String = String.Format("active=1 AND Deleted=0 AND (GUID='{0}' OR phoneId='{0}')", phoneId)
+            Dim condition As String = "active=1 AND Deleted=0 AND (GUID=@p0 OR phoneId=@p0)"
 
-            Return SQL2.SELECT_ROW_FROM_TABLE(tableName, condition, True)
+            Return SQL2.SELECT_ROW_FROM_TABLE(tableName, condition, True, phoneId)
         End Function
 
         Public Shared Function getSchemeAccountsCounter(schemeGUID As String) As Integer
@@ -357,15 +357,15 @@ Partial Public Class Queries2
                 Case SQL2.dbTypes.sqLite
                     sql.AppendFormat(" WHERE PollDate<{0}", HelpersObnorelPublic.Common.SQLiteDate(Now().AddSeconds(0 - pollTimer)))
             End Select
-            sql.AppendFormat(" AND SchemeGUID='{0}'", schemeGUID)
+            sql.Append(" AND SchemeGUID=@p0")
 
-            Return SQL2.ExecuteCommand(sql)
+            Return SQL2.ExecuteCommand(sql, schemeGUID)
         End Function
 
         Public Shared Function schemeIsActive(schemGUID As String) As Boolean
             Dim sql As New StringBuilder()
 
-            sql.AppendFormat(" GUID='{0}'", schemGUID)
+            sql.Append(" GUID=@p0")
             sql.Append(" AND active=1")
             sql.Append(" AND Deleted=0")
             Select Case SQL2.GetDbType()
@@ -381,7 +381,7 @@ Partial Public Class Queries2
 
             Dim schemeTable As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
 
-            Return SQL2.SELECT_COUNT_FROM_TABLE(schemeTable, sql.ToString()) > 0
+            Return SQL2.SELECT_COUNT_FROM_TABLE(schemeTable, sql.ToString(), schemGUID) > 0
         End Function
 
         Public Shared Function schemeMaxLicences(schemGUID As String) As Integer
@@ -424,33 +424,33 @@ Partial Public Class Queries2
             sql.AppendFormat("INSERT INTO {0}", tablePolls)
             sql.Append(" (LICID, LCID, SchemeGUID, AccountGUID, PollDate)")
             sql.Append(" VALUES")
-            sql.AppendFormat(" ('{0}', '{1}', '{2}', '{3}', NOW())", LICID, LCID, SchemeGUID, AccountGUID)
+            sql.Append(" (@p0, @p1, @p2, @p3, NOW())")
             sql.Append(" ON DUPLICATE KEY UPDATE")
-            sql.AppendFormat(" LCID='{0}',", LCID)
-            sql.AppendFormat(" AccountGUID='{0}',", AccountGUID)
+            sql.Append(" LCID=@p1,")
+            sql.Append(" AccountGUID=@p3,")
             sql.Append(" PollDate=NOW();")
             sql.AppendLine()
 
-            sql.AppendFormat("INSERT INTO {0} (GUID, SchemeGUID, LICID, CreatedDate) VALUES ('{1}', '{2}', '{3}', NOW());", tableIncoming, HelpersObnorelPublic.Common.NewGUID(32), SchemeGUID, LICID)
+            sql.AppendFormat("INSERT INTO {0} (GUID, SchemeGUID, LICID, CreatedDate) VALUES ('{1}', @p2, @p0, NOW());", tableIncoming, HelpersObnorelPublic.Common.NewGUID(32))
 
-            result = SQL2.ExecuteCommand(sql)
+            result = SQL2.ExecuteCommand(sql, LICID, LCID, SchemeGUID, AccountGUID)
 
             Return result
         End Function
 
         Public Shared Function getMessage(messageGUID As String) As String
-            Dim req As String = String.Format("active=1 AND Deleted=0 AND GUID='{0}'", messageGUID)
-            Return SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_messages, "messageXML", req, GetType(String))
+            Dim req As String = "active=1 AND Deleted=0 AND GUID=@p0"
+            Return SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_messages, "messageXML", req, GetType(String), messageGUID)
         End Function
 
         Public Shared Function getMessage(messageType As MessageTypes, lcid As String) As String
-            Dim query As String = "active=1 AND Deleted=0 AND messageType>{0} AND messageType={1} AND LCID='{2}'"
-            Dim condition As String = String.Format(query, -1, CInt(messageType), lcid)
-            Dim DR_messageXML As DataRow = SQL2.SELECT_ROW_FROM_TABLE(dbTable_messages, condition, True)
+            Dim query As String = "active=1 AND Deleted=0 AND messageType>{0} AND messageType={1} AND LCID=@p0"
+            Dim condition As String = String.Format(query, -1, CInt(messageType))
+            Dim DR_messageXML As DataRow = SQL2.SELECT_ROW_FROM_TABLE(dbTable_messages, condition, True, lcid)
 
             If DR_messageXML Is Nothing And Not lcid = "1033" Then
-                Dim conditionDefault As String = String.Format(query, -1, CInt(messageType), "1033")
-                Return SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_messages, "messageXML", conditionDefault, GetType(String))
+                Dim conditionDefault As String = String.Format(query, -1, CInt(messageType))
+                Return SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_messages, "messageXML", conditionDefault, GetType(String), "1033")
             Else
                 Try
                     Return DR_messageXML("messageXML")
@@ -462,9 +462,9 @@ Partial Public Class Queries2
 
         Public Shared Function GetFiles(schemeGUID As String) As DataTable
             Dim tableName As String = AutoprovDB.GetTableName(dbTables.ninja_files)
-            Dim condition As String = String.Format("SchemeGUID='{0}'", schemeGUID)
+            Dim condition As String = "SchemeGUID=@p0"
 
-            Return SQL2.SELECT_FROM_TABLE(tableName, condition, "")
+            Return SQL2.SELECT_FROM_TABLE(tableName, "*", "", SQL2.OrderBY.None, condition, 0, schemeGUID)
         End Function
 
         Public Shared Function AddRequestedModules____OBSOLETE(licid As String, listParams As Generic.List(Of AutoprovConsts.XWCG.xwcgModule)) As Boolean

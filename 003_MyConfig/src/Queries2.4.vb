@@ -119,21 +119,21 @@ Partial Public Class Queries2
             Dim dbTableConfiguration As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
             Dim sql As New StringBuilder()
 
-            sql.AppendFormat(" GUID='{0}'", schemeGUID)
+            sql.Append(" GUID=@p0")
             sql.AppendFormat(" AND pollIndex>{0}", CInt(Polls.ConnectionError))
             sql.Append(" AND active=1")
             sql.Append(" AND Deleted=0")
 
-            pollIndex = SQL2.SELECT_SCALAR_FROM_TABLE(dbTableConfiguration, "pollIndex", sql.ToString(), GetType(Integer))
+            pollIndex = SQL2.SELECT_SCALAR_FROM_TABLE(dbTableConfiguration, "pollIndex", sql.ToString(), GetType(Integer), schemeGUID)
 
             If CInt(pollIndex) > 0 Then
                 sql = New StringBuilder()
 
-                sql.AppendFormat(" SchemeGUID='{0}'", schemeGUID)
+                sql.Append(" SchemeGUID=@p0")
                 sql.Append(" AND PollActionID>''")
                 sql.AppendFormat(" AND {0}", FieldDateLimit("PollDateLimit"))
                 Dim dbTable_PollAction As String = AutoprovDB.GetTableName(dbTables.ninja_poll_action)
-                Dim pollActionIdValue As String = SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_PollAction, "PollActionID", sql.ToString(), GetType(String))
+                Dim pollActionIdValue As String = SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_PollAction, "PollActionID", sql.ToString(), GetType(String), schemeGUID)
                 If pollActionIdValue > "" Then
                     pollIndex = Polls.Action_pollData
                     pollActionId = pollActionIdValue
@@ -144,12 +144,12 @@ Partial Public Class Queries2
 
                 sql3.AppendFormat("SELECT * FROM {0}", dbTable_PollMessage)
                 sql3.Append(" WHERE PollMessageID>''")
-                sql3.AppendFormat(" AND SchemeGUID='{0}'", schemeGUID)
+                sql3.Append(" AND SchemeGUID=@p0")
                 sql3.AppendFormat(" AND {0}", FieldDateLimit("MessageDateLimit"))
                 sql3.Append(" ORDER BY CreatedDate ASC")
                 sql3.Append(" LIMIT 1")
 
-                Dim DR_pollMessage As DataRow = SQL2.GetDataRow(sql3.ToString())
+                Dim DR_pollMessage As DataRow = SQL2.GetDataRow(sql3.ToString(), schemeGUID)
                 If DR_pollMessage IsNot Nothing Then
                     SQL2.DELETE_FROM_TABLE(dbTable_PollMessage, DR_pollMessage("GUID"))
                     pollMessageId = DR_pollMessage("PollMessageID")
@@ -221,12 +221,12 @@ Partial Public Class Queries2
 
             Dim conditions As New ArrayList()
 
-            conditions.Add(String.Format("SchemeGUID='{0}'", schemeGUID))
+            conditions.Add("SchemeGUID=@p0")
             conditions.Add(String.Format("PollDate>DATE_ADD(NOW(), INTERVAL -{0} SECOND)", pollTimer))
 
             Dim sqlCondition As String = HelpersObnorelPublic.Common.ArrayToString(conditions, " AND ")
 
-            Return SQL2.SELECT_COUNT_FROM_TABLE(dbTable_polls, sqlCondition)
+            Return SQL2.SELECT_COUNT_FROM_TABLE(dbTable_polls, sqlCondition, schemeGUID)
         End Function
 
         Private Shared Function GetActivePolls(pollTimer As Integer, schemeGUIDs As ArrayList) As List(Of AutoprovLibs.v2.Structures.DB.poll_requests_counter)
@@ -284,7 +284,7 @@ Partial Public Class Queries2
             sql.Append(" gro.priorPoll AS priorPollGroup, gro.pollIndex AS pollIndexGroup,")
             sql.Append(" acc.pollIndex AS pollIndexAccount")
             sql.AppendFormat(" FROM {0} AS sch, {1} AS gro, {2} AS acc", dbTableConfiguration, dbTableGroups, dbTableAccounts)
-            sql.AppendFormat(" WHERE acc.GUID='{0}'", accountGUID)
+            sql.Append(" WHERE acc.GUID=@p0")
             sql.Append(" AND acc.GroupGUID=gro.GUID")
             sql.Append(" AND gro.SchemeGUID=sch.GUID")
             sql.Append(" AND sch.Deleted=0")
@@ -294,7 +294,7 @@ Partial Public Class Queries2
             sql.Append(" AND acc.Deleted=0")
             sql.Append(" AND acc.active=1")
 
-            DR_accountPolls = SQL2.GetDataRow(sql.ToString())
+            DR_accountPolls = SQL2.GetDataRow(sql.ToString(), accountGUID)
             If DR_accountPolls IsNot Nothing Then
                 Dim priorPollScheme As Boolean = DR_accountPolls("priorPollScheme")
                 Dim pollIndexScheme As Integer = DR_accountPolls("pollIndexScheme")
@@ -312,7 +312,7 @@ Partial Public Class Queries2
             End If
 
             sql = New StringBuilder()
-            sql.AppendFormat("AccountGUID='{0}'", accountGUID)
+            sql.Append("AccountGUID=@p0")
             Select Case SQL2.GetDbType()
                 Case SQL2.dbTypes.MySql
                     sql.AppendFormat(" AND PollDateLimit>'{0}'", HelpersObnorelPublic.Common.MySqlDate(Now(), True))
@@ -322,7 +322,7 @@ Partial Public Class Queries2
                     sql.AppendFormat(" AND PollDateLimit>{0}", HelpersObnorelPublic.Common.SQLiteDate(Now()))
             End Select
 
-            If SQL2.SELECT_COUNT_FROM_TABLE(dbTable_PollAction, sql.ToString()) > 0 Then
+            If SQL2.SELECT_COUNT_FROM_TABLE(dbTable_PollAction, sql.ToString(), accountGUID) > 0 Then
                 pollExists = True
                 pollIndex = Polls.Action_pollData
                 pollActionId = HelpersObnorelPublic.Common.GetRandomString(6, HelpersObnorelPublic.Enums.RamdomType.NUMERIC)
@@ -333,7 +333,7 @@ Partial Public Class Queries2
                 Dim sql3 As New StringBuilder()
 
                 sql3.AppendFormat("SELECT * FROM {0}", dbTable_PollMessage)
-                sql3.AppendFormat(" WHERE AccountGUID='{0}'", accountGUID)
+                sql3.Append(" WHERE AccountGUID=@p0")
                 Select Case SQL2.GetDbType()
                     Case SQL2.dbTypes.MySql
                         sql3.AppendFormat(" AND MessageDateLimit>'{0}'", HelpersObnorelPublic.Common.MySqlDate(Now(), True))
@@ -345,7 +345,7 @@ Partial Public Class Queries2
                 sql3.Append(" ORDER BY CreatedDate ASC")
                 sql3.Append(" LIMIT 1")
 
-                Dim DR_pollMessage As DataRow = SQL2.GetDataRow(sql3.ToString())
+                Dim DR_pollMessage As DataRow = SQL2.GetDataRow(sql3.ToString(), accountGUID)
                 If DR_pollMessage IsNot Nothing Then
                     SQL2.DELETE_FROM_TABLE(dbTable_PollMessage, DR_pollMessage("GUID"))
                     pollMessageId = HelpersObnorelPublic.Common.GetRandomString(6, HelpersObnorelPublic.Enums.RamdomType.NUMERIC)
@@ -379,9 +379,9 @@ Partial Public Class Queries2
         Public Shared Function GetACSServer(schemeGUID As String) As String
             Dim dbTable_configuration As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
 
-            Dim condition As String = String.Format("GUID='{0}' AND ACSActive=1", schemeGUID)
+            Dim condition As String = "GUID=@p0 AND ACSActive=1"
 
-            Return SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_configuration, "ACSServer", condition, GetType(String))
+            Return SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_configuration, "ACSServer", condition, GetType(String), schemeGUID)
         End Function
 
     End Class

@@ -13,16 +13,16 @@ Partial Public Class Queries2
 
 
         Public Shared Function GroupExists(SchemeGUID As String, GroupGUID As String) As Boolean
-            Dim condition As String = String.Format("GUID='{0}' AND SchemeGUID='{1}'", GroupGUID, SchemeGUID)
+            Dim condition As String = "GUID=@p0 AND SchemeGUID=@p1"
 
-            Return SQL2.SELECT_COUNT_FROM_TABLE(table_groups, condition) > 0
+            Return SQL2.SELECT_COUNT_FROM_TABLE(table_groups, condition, GroupGUID, SchemeGUID) > 0
         End Function
 
         Public Shared Function RemoveExstingAccounts(GroupGUID As String) As Boolean
             Dim sql As String
 
-            sql = String.Format("SELECT GUID FROM {0} WHERE GroupGUID='{1}'", table_accounts, GroupGUID)
-            Dim AL_accounts As ArrayList = SQL2.GetArrayList(sql)
+            sql = String.Format("SELECT GUID FROM {0} WHERE GroupGUID=@p0", table_accounts)
+            Dim AL_accounts As ArrayList = SQL2.GetArrayList(sql, GroupGUID)
 
             If AL_accounts.Count > 0 Then
                 sql = String.Format("DELETE FROM {0} WHERE AccountGUID IN ({1})", table_accountCredentials, HelpersObnorelPublic.Common.ArrayToString(AL_accounts, ",", "'", "'"))
@@ -102,7 +102,7 @@ Partial Public Class Queries2
                 SQL2.SaveMultiRows(table_accounts, listParamValues_Account, "GUID", GetType(String), cntInserts)
             End If
 
-            If table_accountCredentials.Count > 0 Then
+            If listParamValues_Credentials.Count > 0 Then
                 SQL2.SaveMultiRows(table_accountCredentials, listParamValues_Credentials, "GUID", GetType(String), 0)
             End If
 

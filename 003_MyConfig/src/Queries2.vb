@@ -21,19 +21,19 @@ Partial Public Class Queries2
             Dim tableName As String = HelpersAutoprov.DB.GetTableName(dbTable)
 
             sql.AppendFormat("SELECT COUNT(*) FROM {0}", tableName)
-            sql.AppendFormat(" WHERE GUID<>'{0}'", dataRowGUID)
+            sql.Append(" WHERE GUID<>@p0")
 
             If fieldType.Name.ToLower().IndexOf("string") > -1 Then
-                sql.AppendFormat(" AND {0}='{1}'", fieldName, fieldValue)
+                sql.AppendFormat(" AND {0}=@p1", fieldName)
             Else
                 If IsNumeric(fieldValue) Then
                     sql.AppendFormat(" AND {0}={1}", fieldName, CInt(fieldValue))
                 Else
-                    sql.AppendFormat(" AND {0}='{1}'", fieldName, fieldValue)
+                    sql.AppendFormat(" AND {0}=@p1", fieldName)
                 End If
             End If
 
-            Return SQL2.GetScalar(sql.ToString()) > 0
+            Return SQL2.GetScalar(sql.ToString(), dataRowGUID, fieldValue) > 0
         End Function
 
         Public Shared Function ExistingValue(dataRowGUID As String, dbTable As dbTables, _
@@ -43,21 +43,21 @@ Partial Public Class Queries2
             Dim tableName As String = HelpersAutoprov.DB.GetTableName(dbTable)
 
             sql.AppendFormat("SELECT COUNT(*) FROM {0}", tableName)
-            sql.AppendFormat(" WHERE GUID<>'{0}'", dataRowGUID)
+            sql.Append(" WHERE GUID<>@p0")
 
             If fieldType1 Is GetType(Integer) Then
                 sql.AppendFormat(" AND {0}={1}", fieldName1, CInt(fieldValue1))
             Else
-                sql.AppendFormat(" AND {0}='{1}'", fieldName1, fieldValue1)
+                sql.AppendFormat(" AND {0}=@p1", fieldName1)
             End If
 
             If fieldType2 Is GetType(Integer) Then
                 sql.AppendFormat(" AND {0}={1}", fieldName2, CInt(fieldValue2))
             Else
-                sql.AppendFormat(" AND {0}='{1}'", fieldName2, fieldValue2)
+                sql.AppendFormat(" AND {0}=@p2", fieldName2)
             End If
 
-            Return SQL2.GetScalar(sql.ToString()) > 0
+            Return SQL2.GetScalar(sql.ToString(), dataRowGUID, fieldValue1, fieldValue2) > 0
         End Function
 
         Public Shared Function OBSOLETE_MOVED_TO_LIBRARIES_____GetAllProfiles() As List(Of AutoprovLibs.v2.Structures.AutoprovProfile)
@@ -81,10 +81,10 @@ Partial Public Class Queries2
 
             sql.AppendFormat("SELECT NF.FileBytes FROM {0} AS NS, {1} AS NF", dbTable_schemes, dbTable_files)
             sql.Append("      WHERE NS.GUID=NF.SchemeGUID")
-            sql.AppendFormat("  AND NS.phoneId='{0}'", phoneId)
-            sql.AppendFormat("  AND NF.FileName='{0}'", fileName)
+            sql.Append("  AND NS.phoneId=@p0")
+            sql.Append("  AND NF.FileName=@p1")
 
-            Return SQL2.GetScalar(sql)
+            Return SQL2.GetScalar(sql, phoneId, fileName)
         End Function
 
     End Class

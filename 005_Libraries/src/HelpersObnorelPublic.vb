@@ -17,8 +17,8 @@ Namespace HelpersObnorelPublic
 
     ''' <summary>
     ''' Data access to the program's MariaDB, through the connection string "MariaDB". Conditions
-    ''' and statements come from the callers as SQL text; the values that SaveRow writes travel as
-    ''' parameters.
+    ''' and statements come from the callers as SQL text; the values that SaveRow writes, and those
+    ''' a caller hands on after its SQL text (@p0, @p1 …), travel as parameters.
     ''' </summary>
     Public Class SQL2
 
@@ -90,37 +90,37 @@ Namespace HelpersObnorelPublic
             End Using
         End Function
 
-        ''' <summary>The rows of the statement; a statement the server refuses gives no rows (and a line in the log).</summary>
-        Public Shared Function GetDataTable(sql As Object) As DataTable
+        ''' <summary>The rows of the statement (values @p0, @p1 … in order); a statement the server refuses gives no rows (and a line in the log).</summary>
+        Public Shared Function GetDataTable(sql As Object, ParamArray values() As Object) As DataTable
             Try
-                Return Query(sql.ToString())
+                Return Query(sql.ToString(), values)
             Catch ex As MySqlException
                 HelpersAutoprov.Log.WriteLog("SQL2.GetDataTable", ex.Message)
                 Return New DataTable()
             End Try
         End Function
 
-        Public Shared Function GetDataRow(sql As Object) As DataRow
-            Dim DT As DataTable = GetDataTable(sql)
+        Public Shared Function GetDataRow(sql As Object, ParamArray values() As Object) As DataRow
+            Dim DT As DataTable = GetDataTable(sql, values)
             Return If(DT.Rows.Count > 0, DT.Rows(0), Nothing)
         End Function
 
-        Public Shared Function GetArrayList(sql As Object) As ArrayList
+        Public Shared Function GetArrayList(sql As Object, ParamArray values() As Object) As ArrayList
             Dim result As New ArrayList()
-            For Each R As DataRow In GetDataTable(sql).Rows
+            For Each R As DataRow In GetDataTable(sql, values).Rows
                 result.Add(R(0))
             Next
             Return result
         End Function
 
-        Public Shared Function GetScalar(sql As Object) As Object
-            Using con = OpenConnection(), cmd = NewCommand(con, sql.ToString())
+        Public Shared Function GetScalar(sql As Object, ParamArray values() As Object) As Object
+            Using con = OpenConnection(), cmd = NewCommand(con, sql.ToString(), values.Select(Function(v) New FieldValue("", v)))
                 Return cmd.ExecuteScalar()
             End Using
         End Function
 
-        Public Shared Function ExecuteCommand(sql As Object) As Boolean
-            Execute(sql.ToString())
+        Public Shared Function ExecuteCommand(sql As Object, ParamArray values() As Object) As Boolean
+            Execute(sql.ToString(), values)
             Return True
         End Function
 
@@ -142,12 +142,12 @@ Namespace HelpersObnorelPublic
             Return GetDataTable(String.Format("SELECT * FROM {0}{1}{2}", tableName, WhereClause(condition), If(orderBy > "", " ORDER BY " & orderBy, "")))
         End Function
 
-        Public Shared Function SELECT_FROM_TABLE(tableName As String, fields As String, orderField As String, order As OrderBY, condition As String, limit As Integer) As DataTable
+        Public Shared Function SELECT_FROM_TABLE(tableName As String, fields As String, orderField As String, order As OrderBY, condition As String, limit As Integer, ParamArray values() As Object) As DataTable
             Dim sql As New StringBuilder()
             sql.AppendFormat("SELECT {0} FROM {1}{2}", If(fields > "", fields, "*"), tableName, WhereClause(condition))
             If orderField > "" And order <> OrderBY.None Then sql.AppendFormat(" ORDER BY {0} {1}", orderField, order)
             If limit > 0 Then sql.AppendFormat(" LIMIT {0}", limit)
-            Return GetDataTable(sql)
+            Return GetDataTable(sql, values)
         End Function
 
         Public Shared Function SELECT_FROM_TABLE_LIMIT_0(tableName As String) As DataTable
@@ -155,8 +155,8 @@ Namespace HelpersObnorelPublic
         End Function
 
         ''' <summary>The first row that meets the condition, or Nothing.</summary>
-        Public Shared Function SELECT_ROW_FROM_TABLE(tableName As String, condition As String, firstRow As Boolean) As DataRow
-            Return GetDataRow(String.Format("SELECT * FROM {0}{1} LIMIT 1", tableName, WhereClause(condition)))
+        Public Shared Function SELECT_ROW_FROM_TABLE(tableName As String, condition As String, firstRow As Boolean, ParamArray values() As Object) As DataRow
+            Return GetDataRow(String.Format("SELECT * FROM {0}{1} LIMIT 1", tableName, WhereClause(condition)), values)
         End Function
 
         ''' <summary>The first row whose keyField holds keyValue, or Nothing.</summary>
@@ -165,13 +165,13 @@ Namespace HelpersObnorelPublic
         End Function
 
         ''' <summary>The field of the first row that meets the condition, as valueType; its default when there is none.</summary>
-        Public Shared Function SELECT_SCALAR_FROM_TABLE(tableName As String, fieldName As String, condition As String, valueType As Type) As Object
-            Dim value As Object = GetScalar(String.Format("SELECT {0} FROM {1}{2} LIMIT 1", fieldName, tableName, WhereClause(condition)))
+        Public Shared Function SELECT_SCALAR_FROM_TABLE(tableName As String, fieldName As String, condition As String, valueType As Type, ParamArray values() As Object) As Object
+            Dim value As Object = GetScalar(String.Format("SELECT {0} FROM {1}{2} LIMIT 1", fieldName, tableName, WhereClause(condition)), values)
             Return Common.NotNullValue(value, valueType)
         End Function
 
-        Public Shared Function SELECT_COUNT_FROM_TABLE(tableName As String, condition As String) As Integer
-            Return CInt(GetScalar(String.Format("SELECT COUNT(*) FROM {0}{1}", tableName, WhereClause(condition))))
+        Public Shared Function SELECT_COUNT_FROM_TABLE(tableName As String, condition As String, ParamArray values() As Object) As Integer
+            Return CInt(GetScalar(String.Format("SELECT COUNT(*) FROM {0}{1}", tableName, WhereClause(condition)), values))
         End Function
 
         Public Shared Function DELETE_FROM_TABLE(tableName As String, keyValue As String, Optional keyField As String = "GUID") As Boolean
