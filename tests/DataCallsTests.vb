@@ -3,11 +3,12 @@ Public Class DataCallsTests
 
     <Fact>
     Public Sub ExportedSchemeIsReadBackByImportData()
-        Dim sch = NewScheme("\A\B=1"), grp = NewId(), acc = NewId()
+        Dim sch = NewScheme("\A\B=1"), grp = NewId(), acc = NewId(), phoneId = "Anna's phone " & sch
+        Exec("UPDATE ninja_schemes SET phoneId=? WHERE GUID=?", phoneId, sch)
         Exec("INSERT INTO ninja_groups (GUID, SchemeGUID) VALUES (?, ?)", grp, sch)
         Exec("INSERT INTO ninja_accounts (GUID, SchemeGUID, GroupGUID, IntUsername) VALUES (?, ?, ?, 'iu')", acc, sch, grp)
         Exec("INSERT INTO ninja_accountcredentials (AccountGUID, Username) VALUES (?, 'u1')", acc)
-        Exec("INSERT INTO ninja_files (GUID, SchemeGUID, FileName, FileBytes) VALUES (?, ?, 'f.bin', ?)", NewId(), sch, New Byte() {1, 2, 255})
+        Exec("INSERT INTO ninja_files (GUID, SchemeGUID, FileName, FileBytes) VALUES (?, ?, 'Anna''s.bin', ?)", NewId(), sch, New Byte() {1, 2, 255})
         Dim DS As DataSet = Nothing
         MyConfig.Queries2.ImportExport.ExportSchemes(DS, sch)
         Dim data = HelpersObnorelPublic.Data.SerializeDataset(DS, True, DatasetKey)
@@ -19,11 +20,18 @@ Public Class DataCallsTests
         Dim tables, rowCount, errors As Integer
         Assert.True(MyConfig.Queries2.ImportExport.ImportData(data, False, tables, rowCount, errors))
         Assert.Equal({6, 6}, {tables, rowCount})
-        Assert.Equal(sch, Rows("SELECT phoneId FROM ninja_schemes WHERE GUID=?", sch).Rows(0)(0))
+        Assert.Equal(phoneId, Rows("SELECT phoneId FROM ninja_schemes WHERE GUID=?", sch).Rows(0)(0))
+        Assert.Equal(New Byte() {1, 2, 255}, MyConfig.Queries2.TEMP.GetFile(phoneId, "Anna's.bin"))
         Assert.Equal("\A\B=1", Rows("SELECT params FROM ninja_params WHERE SchemeGUID=?", sch).Rows(0)(0))
         Assert.Equal(New Byte() {1, 2, 255}, Rows("SELECT FileBytes FROM ninja_files WHERE SchemeGUID=?", sch).Rows(0)(0))
         Assert.Equal("iu", Rows("SELECT IntUsername FROM ninja_accounts WHERE GUID=? AND GroupGUID=?", acc, grp).Rows(0)(0))
         Assert.Equal("u1", Rows("SELECT Username FROM ninja_accountcredentials WHERE AccountGUID=?", acc).Rows(0)(0))
+
+        Dim unsaved As New DataSet()
+        unsaved.Tables.Add("no_such_table").Columns.Add("GUID")
+        unsaved.Tables(0).Rows.Add(NewId())
+        MyConfig.Queries2.ImportExport.ImportData(HelpersObnorelPublic.Data.SerializeDataset(unsaved, True, DatasetKey), False, tables, rowCount, errors)
+        Assert.Equal({0, 0, 1}, {tables, rowCount, errors})
     End Sub
 
     <Fact>

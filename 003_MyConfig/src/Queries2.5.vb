@@ -36,6 +36,7 @@ Partial Public Class Queries2
                     DS_result.Tables.Add(DT)
                     DS_result.Tables(DS_result.Tables.Count - 1).TableName = tableName
                 Catch ex As Exception
+                    log.WriteLog("ExportDatabase", String.Format("Table: {0}, Exception: {1}", tableName, ex.Message))
                 End Try
             Next
 
@@ -96,9 +97,12 @@ Partial Public Class Queries2
                                 If SQL2.SaveMultiRows(dbTableName, collCollFieldValues, fieldName, fieldType, rowsAffected) Then
                                     cntTables += 1
                                     cntRows += rowsAffected
+                                Else
+                                    errors += 1
                                 End If
                             End If
                         Catch ex As Exception
+                            errors += 1
                             log.WriteLog("ImportDatabase", String.Format("Table: {0}, Exception: {1}", dbTableName, ex.Message))
                         End Try
                     End If
@@ -106,6 +110,8 @@ Partial Public Class Queries2
 
                 DS_data.Dispose()
                 DS_data = Nothing
+            Else
+                Return False
             End If
 
             Return True
