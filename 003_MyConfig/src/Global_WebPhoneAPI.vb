@@ -96,6 +96,13 @@ Partial Public Class Global_WebPhoneAPI
                 ' Merge the audio settings into the current settings
                 If settingsXml IsNot Nothing And newSettings IsNot Nothing Then
                     Dim systemNode As XmlNode = settingsXml.SelectSingleNode("root/sip/System")
+                    If systemNode Is Nothing Then
+                        ' no System node stored yet: make root/sip/System for the new audio nodes
+                        systemNode = settingsXml
+                        For Each name As String In {"root", "sip", "System"}
+                            systemNode = If(systemNode.SelectSingleNode(name), systemNode.AppendChild(settingsXml.CreateElement(name)))
+                        Next
+                    End If
                     Dim inputNode As XmlNode = settingsXml.SelectSingleNode("root/sip/System/InputAudioDeviceName")
                     Dim outputNode As XmlNode = settingsXml.SelectSingleNode("root/sip/System/OutputAudioDeviceName")
                     Dim auxOutputNode As XmlNode = settingsXml.SelectSingleNode("root/sip/System/AuxOutputAudioDeviceName")
@@ -156,13 +163,16 @@ Partial Public Class Global_WebPhoneAPI
                             systemNode.AppendChild(volumeElement)
                         End If
                     End If
+                ElseIf settingsXml Is Nothing Then
+                    ' no settings stored yet (or unreadable ones): the new settings are stored as they are
+                    settingsXml = newSettings
                 End If
 
                 settings = HelpersObnorelPublic.XML.Converts.IndentXML(settingsXml)
                 Dim fields As New List(Of HelpersObnorelPublic.SQL2.FieldValue)
                 fields.Add(New HelpersObnorelPublic.SQL2.FieldValue("settings", settings))
 
-                Dim saved As Boolean = HelpersObnorelPublic.SQL2.SaveRow(DB_Tables.web_phone_api_users, fields, "GUID", guid, False)
+                Dim saved As Boolean = newSettings IsNot Nothing AndAlso HelpersObnorelPublic.SQL2.SaveRow(DB_Tables.web_phone_api_users, fields, "GUID", guid, False)
                 Dim response As New Structures.Response.SaveSettings
                 response.saved = saved
 
