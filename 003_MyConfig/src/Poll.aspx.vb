@@ -188,7 +188,7 @@ Partial Public Class Global_pages
                 End If
 
                 Try
-                    ACSPoll(pollParams, WizardEnabled, pollParams.SchemeGUID, pollParams.LICID, pollParams.LCID, pollParams.ACSUsername, pollParams.ACSPassword, pXlic)
+                    If ACSPoll(pollParams, WizardEnabled, pollParams.SchemeGUID, pollParams.LICID, pollParams.LCID, pollParams.ACSUsername, pollParams.ACSPassword, pXlic) Then Exit Sub
                 Catch ex As Exception
                     Dim msg As String = ex.Message
                 End Try
@@ -415,22 +415,22 @@ returnResponse:
 
         End Function
 
-        Private Shared Sub ACSPoll(URLParams As IncomingParams.Poll, profileLicensingEnabled As Boolean, schemeGUID As String, licid As String, lcid As Integer, acs_username As String, acs_password As String, lic As XLicense.Lic)
+        Private Shared Function ACSPoll(URLParams As IncomingParams.Poll, profileLicensingEnabled As Boolean, schemeGUID As String, licid As String, lcid As Integer, acs_username As String, acs_password As String, lic As XLicense.Lic) As Boolean
 
             If acs_username > "" And acs_password > "" Then
                 ' if data exist: check license key
                 If XLicense.ModuleIsenabled(lic, Modules.ACS) = False Then
                     ' license key is bad or there is no synchronisation
-                    Exit Sub
+                    Exit Function
                 End If
             Else
                 ' no data: dont use acs
-                Exit Sub
+                Exit Function
             End If
 
             ' get acs server from scheme
             Dim server As String = Queries2.Poll.GetACSServer(schemeGUID)
-            If server = "" Then Exit Sub
+            If server = "" Then Exit Function
 
             ' decrypt
             acs_username = HelpersNinjaTools.DecryptString(acs_username, lic.saltKey)
@@ -466,10 +466,11 @@ returnResponse:
                             False, _
                             False _
                         )
+                        Return True
                 End Select
             End If
 
-        End Sub
+        End Function
 
 #End Region ' Methods
 
