@@ -458,6 +458,7 @@ Partial Class AutoprovKeyPage
 
             'set alternative fallback query parameter before setParams
             Dim fallbackLicenseParameter As String = If(_licEnableFallback And _licServerGUID > "", "&server_guid=" & _licServerGUID, "")
+            Dim fallbackLicenseQuery As String = If(fallbackLicenseParameter > "", "?" & fallbackLicenseParameter.Substring(1), "") ' for a URL with no query of its own
 
             Dim acsUsername As String = HelpersNinjaTools.EncryptString(_reqACSUsername, _licSaltKey)
             Dim acsPassword As String = HelpersNinjaTools.EncryptString(_reqACSPassword, _licSaltKey)
@@ -537,12 +538,12 @@ Partial Class AutoprovKeyPage
             Else
                 scriptParams_Message = String.Format("?type={0}&lcid={1}", CInt(messageType), _reqLCID)
             End If
-            Dim arrparams_Message() As String = New String() {_licAutoprovURL, "message.aspx", scriptParams_Message, fallbackLicenseParameter}
+            Dim arrparams_Message() As String = New String() {_licAutoprovURL, "message.aspx", scriptParams_Message, If(scriptParams_Message > "", fallbackLicenseParameter, fallbackLicenseQuery)}
             Dim afterAutoProvImportedMessageInfoURL As String = String.Format("{0}{1}{2}{3}", arrparams_Message)
             serializeParams(paramString, True, True, "\AutoProvisioning\AfterAutoProvImportedMessageInfoURL", afterAutoProvImportedMessageInfoURL)
 
             'Bandwidth URL
-            Dim BandWidthURL As String = String.Format("{0}{1}{2}", _licAutoprovURL, "bandWidth.aspx", fallbackLicenseParameter)
+            Dim BandWidthURL As String = String.Format("{0}{1}{2}", _licAutoprovURL, "bandWidth.aspx", fallbackLicenseQuery)
             serializeParams(paramString, True, True, "\Media\Wizard\BandWidthURL", BandWidthURL)
             '================================
 
@@ -793,7 +794,7 @@ Partial Class AutoprovKeyPage
 
         For Each row As String In arrParams
             If row > "" Then
-                If Not row.ToLower.StartsWith(inParamName.ToLower) Then
+                If Not (row.ToLower & "=").StartsWith(inParamName.ToLower & "=") Then
                     serializedString.AppendFormat("{0}{1}", row, "|")
                 Else
                     isParamSet = True
