@@ -65,7 +65,7 @@ Partial Public Class Queries2
             DT_pollAccounts = SQL2.SELECT_FROM_TABLE(dbTable_accounts, fields, "", SQL2.OrderBY.None, condition, 0)
 
             fields = "GUID, SchemeGUID, AccountGUID, PollActionID, PollDateLimit"
-            condition = String.Format("PollActionID>'' AND {1}", schemeGUIDs, FieldDateLimit("PollDateLimit"))
+            condition = String.Format("SchemeGUID IN ({0}) AND PollActionID>'' AND {1}", schemeGUIDs, FieldDateLimit("PollDateLimit"))
             DT_PollAction = SQL2.SELECT_FROM_TABLE(dbTable_pollAction, fields, "", SQL2.OrderBY.None, condition, 0)
 
             fields = "GUID, MessageEditorGUID, SchemeGUID, GroupGUID, AccountGUID, PollMessageID, MessageDateLimit, CreatedDate"
