@@ -5,7 +5,7 @@
 set -euo pipefail
 ROOT=$(cd "$(dirname "$0")" && pwd)
 RUN=$ROOT/.run
-SITE=$ROOT/001_part/src
+SITE=$ROOT/App
 ME=$(id -un)
 mkdir -p "$RUN/nginx"
 

@@ -7,7 +7,7 @@ cd "$ROOT"
 mkdir -p .run
 
 # The tests' own pages (tests/*.aspx, their code in tests.dll) are served by the site for the run.
-SITE=001_part/src
+SITE=App
 dotnet build Backend.slnx -nologo -clp:ErrorsOnly || exit 1
 PAGES=$(cd tests && ls *.aspx 2> /dev/null)
 for f in $PAGES; do cp "tests/$f" "$SITE/$f"; done
