@@ -37,7 +37,7 @@ Public Class license_register_dalmetro
 
         If (urlParams.LicenseKey = "") Then
 
-            Dim _isTest360ppm As Boolean = urlParams.BrandID >= 100 And urlParams.BrandID < 600
+            Dim isCustomBrand As Boolean = urlParams.BrandID >= 100 And urlParams.BrandID < 600
 
             Dim crGUIDDate As String = Format(Now, "yyMMddHHmm")
             Dim tmpLicR As String
@@ -46,14 +46,14 @@ Public Class license_register_dalmetro
             Dim tmpLicID As String
             Dim licPrevID As String = ""
 
-            Dim idTmplate As String = "4160261_{0}{1}"
+            Dim idTemplate As String = "4160261_{0}{1}"
 
-            tmpLicR = String.Format(idTmplate, crGUIDDate, HelpersObnorelPublic.Common.NewGUID(4).ToUpper)
-            tmpLicL = String.Format(idTmplate, crGUIDDate, HelpersObnorelPublic.Common.NewGUID(4).ToUpper)
-            tmpCuNr = String.Format(idTmplate, "", HelpersObnorelPublic.Common.NewGUID(10).ToUpper)
-            tmpLicID = String.Format(idTmplate, "", HelpersObnorelPublic.Common.NewGUID(10).ToUpper)
+            tmpLicR = String.Format(idTemplate, crGUIDDate, HelpersObnorelPublic.Common.NewGUID(4).ToUpper)
+            tmpLicL = String.Format(idTemplate, crGUIDDate, HelpersObnorelPublic.Common.NewGUID(4).ToUpper)
+            tmpCuNr = String.Format(idTemplate, "", HelpersObnorelPublic.Common.NewGUID(10).ToUpper)
+            tmpLicID = String.Format(idTemplate, "", HelpersObnorelPublic.Common.NewGUID(10).ToUpper)
 
-            Dim licClearCode = action.GenerateLicenseKey(_isTest360ppm, Now, False)
+            Dim licClearCode = action.GenerateLicenseKey(isCustomBrand, Now, False)
 
             Dim nullDate As New Date(1899, 12, 31)
             Dim licCodeAdded As Boolean = Queries2.NinjaLicensing.SaveLicense(_license.Licensing.UseInternRequest, _license.customerGUID, "", "", "", tmpLicR, tmpLicL, urlParams.scheme.GUID, urlParams.BrandID, Now, licClearCode, 1, 1, False, Now, nullDate, tmpCuNr, tmpLicID, licPrevID)

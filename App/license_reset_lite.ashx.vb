@@ -34,30 +34,30 @@ Public Class license_reset_lite
 
         Dim ResponseStatus As ResponseStatus = Nothing
 
-        Dim LicenseKey() As Byte = Nothing
-        Dim Error1 As String = ""
+        Dim bytesAPR() As Byte = Nothing
+        Dim errApr As String = ""
 
-        GenarateDemoAPR(context.Request.PhysicalApplicationPath, "", "", req.BrandID, req.scheme.GUID, License.autoprovURL, req.schemeParams, LicenseKey, Error1)
+        GenarateDemoAPR(context.Request.PhysicalApplicationPath, "", "", req.BrandID, req.scheme.GUID, License.autoprovURL, req.schemeParams, bytesAPR, errApr)
 
         ' Status is set only when there is no error text and the key has at least one byte.
         ' Otherwise it stays at the enum's zero value.
-        If Error1 = "" And Not LicenseKey Is Nothing Then
-            If LicenseKey.Length > 0 Then
+        If errApr = "" And Not bytesAPR Is Nothing Then
+            If bytesAPR.Length > 0 Then
                 ResponseStatus = ResponseStatus.ResponseStatusLicenseResetted
             End If
         End If
 
-        Response.Error = Error1
+        Response.Error = errApr
         Response.ResponseStatus = ResponseStatus
         Response.ResponseStatusString = [Enum].GetName(GetType(ResponseStatus), ResponseStatus)
 
         ' Key and softphone XML are added only for a non-empty key. An empty result returns just
         ' the status and error.
-        If Not LicenseKey Is Nothing Then
-            If LicenseKey.Length > 0 Then
+        If Not bytesAPR Is Nothing Then
+            If bytesAPR.Length > 0 Then
                 ' Base64FormattingOptions.None keeps the key on one line, without breaks every 76
                 ' characters.
-                Response.LicenseKey = Convert.ToBase64String(LicenseKey, Base64FormattingOptions.None)
+                Response.LicenseKey = Convert.ToBase64String(bytesAPR, Base64FormattingOptions.None)
                 Response.SoftphoneAPI = HelpersLicensing_2015.BuildXmlSoftphoneApi(req.SessionID, SoftphoneApiResponses.ResponseStatusCodeChanged, True, True)
             End If
         End If

@@ -56,7 +56,7 @@ Public Module Consts
                 Public Class [Default]
                     Public Const Style As String = "~/licensing/default/style.css"
                 End Class
-                Public Class dalmeTro
+                Public Class Dalmetro
                     Public Const Style As String = "~/licensing/dalmetro/style.css"
                 End Class
             End Class

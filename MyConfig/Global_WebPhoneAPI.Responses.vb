@@ -28,7 +28,7 @@ Partial Public Class Global_WebPhoneAPI
 
     End Sub
 
-    Public Shared Sub ResponseJSONPObject_XXX(obj As Object)
+    Public Shared Sub ResponseJSONObject(obj As Object)
         Dim json As String = JsonConvert.SerializeObject(obj, Formatting.None)
         With HttpContext.Current.Response
             .Clear()

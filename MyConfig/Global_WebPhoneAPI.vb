@@ -196,7 +196,7 @@ Partial Public Class Global_WebPhoneAPI
                         .settings = IIf(user.isActive, user.settings, "")
                     End With
 
-                    ResponseJSONPObject_XXX(response)
+                    ResponseJSONObject(response)
                 End If
             End If
 

@@ -363,17 +363,17 @@ Public Class HelpersLicensing_2015
       ''' </summary>
       Public Shared Sub DoResponse(responseStatus As HelpersAutoprov.Enums.ResponseStatus, pRequest As HelpersLicenseForm.RequestUrlParams, softphoneLicense As AutoprovLibs.v1.KeysLicense.Autoprovisioning.JugglerKey, actionType As AutoprovLibs.v2017.Cloud.Response_Licensing.License.ActionType, registered As Boolean, [error] As String)
 
-         Dim x As New AutoprovLibs.v2017.Cloud.IncomingParams.Licenscing
-         x.BrandID = softphoneLicense.BrandID
-         x.CustomerNumber = softphoneLicense.CustomerNumber
-         x.LCID = 1031
-         x.LicenseKey = softphoneLicense.LicenseKey
-         x.MachineID = pRequest.LicID
-         x.PrevMachineID = pRequest.PreviousLicID
-         x.ParentWindow = CInt(pRequest.Window)
-         x.SchemeGUID = softphoneLicense.SchemeGUID
-         x.SessionID = pRequest.SessionID
-         Dim response_license As AutoprovLibs.v2017.Cloud.Response_Licensing.License = AutoprovLibs.v2017.Cloud.Tools.InitResponseLicense(x)
+         Dim cloudRequest As New AutoprovLibs.v2017.Cloud.IncomingParams.Licenscing
+         cloudRequest.BrandID = softphoneLicense.BrandID
+         cloudRequest.CustomerNumber = softphoneLicense.CustomerNumber
+         cloudRequest.LCID = 1031
+         cloudRequest.LicenseKey = softphoneLicense.LicenseKey
+         cloudRequest.MachineID = pRequest.LicID
+         cloudRequest.PrevMachineID = pRequest.PreviousLicID
+         cloudRequest.ParentWindow = CInt(pRequest.Window)
+         cloudRequest.SchemeGUID = softphoneLicense.SchemeGUID
+         cloudRequest.SessionID = pRequest.SessionID
+         Dim response_license As AutoprovLibs.v2017.Cloud.Response_Licensing.License = AutoprovLibs.v2017.Cloud.Tools.InitResponseLicense(cloudRequest)
          With response_license
             If registered Then
                .CustomerNumber = softphoneLicense.CustomerNumber

@@ -3,7 +3,7 @@ Imports System.Web.HttpContext
 Imports HelpersObnorelPublic
 Imports AutoprovConsts
 Imports log = HelpersAutoprov.Log
-Imports dbCik = HelpersAutoprov.DB
+Imports AutoprovDB = HelpersAutoprov.DB
 
 Partial Public Class Queries2
     Partial Public Class ImportExport
@@ -63,7 +63,7 @@ Partial Public Class Queries2
                             SQL2.CLEAR_TABLE(dbTableName)
                         End If
 
-                        Dim exisitingColumns As DataColumnCollection = SQL2.SELECT_FROM_TABLE_LIMIT_0(dbTableName).Columns
+                        Dim existingColumns As DataColumnCollection = SQL2.SELECT_FROM_TABLE_LIMIT_0(dbTableName).Columns
 
                         Dim collCollFieldValues As New List(Of List(Of SQL2.FieldValue))
 
@@ -73,10 +73,10 @@ Partial Public Class Queries2
                             For Each DCL As DataColumn In DC
                                 Dim currField As String = DCL.ColumnName
 
-                                If exisitingColumns.Contains(currField) Then
+                                If existingColumns.Contains(currField) Then
                                     Dim currValue As Object = R(currField)
 
-                                    If dbTableName = dbCik.GetTableName(dbTables.ninja_schemes) And currField.ToLower() = "phoneid" Then
+                                    If dbTableName = AutoprovDB.GetTableName(dbTables.ninja_schemes) And currField.ToLower() = "phoneid" Then
                                         If Queries2.Common.ExistingValue("", dbTables.ninja_schemes, currField, currValue, GetType(String)) Then
                                             currValue = HelpersObnorelPublic.Common.NewGUID(32)
                                         End If
@@ -124,14 +124,14 @@ Partial Public Class Queries2
             paramValues.Add(New SQL2.FieldValue("CntRows", cntRows))
             paramValues.Add(New SQL2.FieldValue("CntErrors", cntErrors))
 
-            Return SQL2.SaveRow(dbCik.GetTableName(dbTables.ninja_backups), paramValues, "GUID", "", True)
+            Return SQL2.SaveRow(AutoprovDB.GetTableName(dbTables.ninja_backups), paramValues, "GUID", "", True)
         End Function
 
         Private Shared Sub ExportDT(ByRef DS As DataSet, dbTable As dbTables, condition As String)
-            Dim dbTableOptions As String = dbCik.GetTableName(dbTable)
+            Dim tableName As String = AutoprovDB.GetTableName(dbTable)
 
-            DS.Tables.Add(SQL2.SELECT_FROM_TABLE(dbTableOptions, condition, ""))
-            DS.Tables(DS.Tables.Count - 1).TableName = dbTableOptions
+            DS.Tables.Add(SQL2.SELECT_FROM_TABLE(tableName, condition, ""))
+            DS.Tables(DS.Tables.Count - 1).TableName = tableName
         End Sub
 
         Public Shared Sub ExportSchemes(ByRef DS As DataSet, schemeGUID As String)
@@ -145,7 +145,7 @@ Partial Public Class Queries2
             Dim schemeGuids As ArrayList
 
             ' Export ninja_schemes into DS
-            dbTable = dbCik.GetTableName(dbTables.ninja_schemes)
+            dbTable = AutoprovDB.GetTableName(dbTables.ninja_schemes)
             condition = "Deleted=0" & IIf(schemeGUID = "", "", String.Format(" AND GUID='{0}'", schemeGUID))
             DT_schemes = SQL2.SELECT_FROM_TABLE(dbTable, condition, "")
             DS.Tables.Add(DT_schemes)
@@ -159,7 +159,7 @@ Partial Public Class Queries2
             If schemeGuids.Count > 0 Then
                 condition = String.Format("Deleted=0 AND schemeGUID IN ({0})", HelpersObnorelPublic.Common.ArrayToString(schemeGuids, ",", "'", "'"))
 
-                dbTable = dbCik.GetTableName(dbTables.ninja_params)
+                dbTable = AutoprovDB.GetTableName(dbTables.ninja_params)
                 Dim DT_params_new As DataTable = SQL2.SELECT_FROM_TABLE(dbTable, condition, "")
                 If DS.Tables.Contains(dbTable) Then
                     DS.Tables(dbTable).Merge(DT_params_new)
@@ -173,7 +173,7 @@ Partial Public Class Queries2
                 ExportDT(DS, dbTables.ninja_accounts, condition)
 
                 Dim accounts As New ArrayList()
-                For Each R As DataRow In DS.Tables(dbCik.GetTableName(dbTables.ninja_accounts)).Rows
+                For Each R As DataRow In DS.Tables(AutoprovDB.GetTableName(dbTables.ninja_accounts)).Rows
                     accounts.Add(R("GUID"))
                 Next
 

@@ -16,7 +16,7 @@ Partial Public Class Queries2
         Public Shared Function GetPollData() As DataSet
             Dim DS_result As New DataSet("PollData")
 
-            Dim dbTable_polls As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
+            Dim dbTable_schemes As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
             Dim dbTable_groups As String = AutoprovDB.GetTableName(dbTables.ninja_groups)
             Dim dbTable_accounts As String = AutoprovDB.GetTableName(dbTables.ninja_accounts)
             Dim dbTable_pollAction As String = AutoprovDB.GetTableName(dbTables.ninja_poll_action)
@@ -34,7 +34,7 @@ Partial Public Class Queries2
 
             fields = "GUID, pollIndex, priorPoll, pollTimer, maxLicences, ValidUntil"
             condition = "active=1 AND Deleted=0"
-            DT_pollSchemes = SQL2.SELECT_FROM_TABLE(dbTable_polls, fields, "", SQL2.OrderBY.None, condition, 0)
+            DT_pollSchemes = SQL2.SELECT_FROM_TABLE(dbTable_schemes, fields, "", SQL2.OrderBY.None, condition, 0)
 
             Dim ALstr_schemeGUIDs As New ArrayList() ' contiene la lista degli schemeGUID inseriti in DT_pollSchemes
 
@@ -116,7 +116,7 @@ Partial Public Class Queries2
                                          ByRef pollIndex As Polls, ByRef pollActionId As String, ByRef pollMessage As String, ByRef pollMessageId As String)
             Dim haveMessages As Boolean = False
 
-            Dim dbTableConfiguration As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
+            Dim dbTableSchemes As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
             Dim sql As New StringBuilder()
 
             sql.Append(" GUID=@p0")
@@ -124,7 +124,7 @@ Partial Public Class Queries2
             sql.Append(" AND active=1")
             sql.Append(" AND Deleted=0")
 
-            pollIndex = SQL2.SELECT_SCALAR_FROM_TABLE(dbTableConfiguration, "pollIndex", sql.ToString(), GetType(Integer), schemeGUID)
+            pollIndex = SQL2.SELECT_SCALAR_FROM_TABLE(dbTableSchemes, "pollIndex", sql.ToString(), GetType(Integer), schemeGUID)
 
             If CInt(pollIndex) > 0 Then
                 sql = New StringBuilder()
@@ -140,16 +140,16 @@ Partial Public Class Queries2
                 End If
 
                 Dim dbTable_PollMessage As String = AutoprovDB.GetTableName(dbTables.ninja_poll_message)
-                Dim sql3 As New StringBuilder()
+                Dim sqlMessage As New StringBuilder()
 
-                sql3.AppendFormat("SELECT * FROM {0}", dbTable_PollMessage)
-                sql3.Append(" WHERE PollMessageID>''")
-                sql3.Append(" AND SchemeGUID=@p0")
-                sql3.AppendFormat(" AND {0}", FieldDateLimit("MessageDateLimit"))
-                sql3.Append(" ORDER BY CreatedDate ASC")
-                sql3.Append(" LIMIT 1")
+                sqlMessage.AppendFormat("SELECT * FROM {0}", dbTable_PollMessage)
+                sqlMessage.Append(" WHERE PollMessageID>''")
+                sqlMessage.Append(" AND SchemeGUID=@p0")
+                sqlMessage.AppendFormat(" AND {0}", FieldDateLimit("MessageDateLimit"))
+                sqlMessage.Append(" ORDER BY CreatedDate ASC")
+                sqlMessage.Append(" LIMIT 1")
 
-                Dim DR_pollMessage As DataRow = SQL2.GetDataRow(sql3.ToString(), schemeGUID)
+                Dim DR_pollMessage As DataRow = SQL2.GetDataRow(sqlMessage.ToString(), schemeGUID)
                 If DR_pollMessage IsNot Nothing Then
                     SQL2.DELETE_FROM_TABLE(dbTable_PollMessage, DR_pollMessage("GUID"))
                     pollMessageId = DR_pollMessage("PollMessageID")
@@ -266,7 +266,7 @@ Partial Public Class Queries2
 
         Private Shared Function GetAccountPoll(schemeGUID As String, accountGUID As String, _
                                                ByRef pollIndex As Polls, ByRef pollActionId As String, ByRef pollMessage As String, ByRef pollMessageId As String) As Boolean
-            Dim dbTableConfiguration As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
+            Dim dbTableSchemes As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
             Dim dbTableGroups As String = AutoprovDB.GetTableName(dbTables.ninja_groups)
             Dim dbTableAccounts As String = AutoprovDB.GetTableName(dbTables.ninja_accounts)
             Dim dbTable_PollAction As String = AutoprovDB.GetTableName(dbTables.ninja_poll_action)
@@ -283,7 +283,7 @@ Partial Public Class Queries2
             sql.Append(" sch.priorPoll AS priorPollScheme, sch.pollIndex AS pollIndexScheme,")
             sql.Append(" gro.priorPoll AS priorPollGroup, gro.pollIndex AS pollIndexGroup,")
             sql.Append(" acc.pollIndex AS pollIndexAccount")
-            sql.AppendFormat(" FROM {0} AS sch, {1} AS gro, {2} AS acc", dbTableConfiguration, dbTableGroups, dbTableAccounts)
+            sql.AppendFormat(" FROM {0} AS sch, {1} AS gro, {2} AS acc", dbTableSchemes, dbTableGroups, dbTableAccounts)
             sql.Append(" WHERE acc.GUID=@p0")
             sql.Append(" AND acc.GroupGUID=gro.GUID")
             sql.Append(" AND gro.SchemeGUID=sch.GUID")
@@ -330,22 +330,22 @@ Partial Public Class Queries2
             End If
 
             If pollExists Then
-                Dim sql3 As New StringBuilder()
+                Dim sqlMessage As New StringBuilder()
 
-                sql3.AppendFormat("SELECT * FROM {0}", dbTable_PollMessage)
-                sql3.Append(" WHERE AccountGUID=@p0")
+                sqlMessage.AppendFormat("SELECT * FROM {0}", dbTable_PollMessage)
+                sqlMessage.Append(" WHERE AccountGUID=@p0")
                 Select Case SQL2.GetDbType()
                     Case SQL2.dbTypes.MySql
-                        sql3.AppendFormat(" AND MessageDateLimit>'{0}'", HelpersObnorelPublic.Common.MySqlDate(Now(), True))
+                        sqlMessage.AppendFormat(" AND MessageDateLimit>'{0}'", HelpersObnorelPublic.Common.MySqlDate(Now(), True))
                     Case SQL2.dbTypes.OleDb
-                        sql3.AppendFormat(" AND MessageDateLimit>#{0}#", HelpersObnorelPublic.Common.OleDbDate(Now(), True))
+                        sqlMessage.AppendFormat(" AND MessageDateLimit>#{0}#", HelpersObnorelPublic.Common.OleDbDate(Now(), True))
                     Case SQL2.dbTypes.sqLite
-                        sql3.AppendFormat(" AND MessageDateLimit>{0}", HelpersObnorelPublic.Common.SQLiteDate(Now()))
+                        sqlMessage.AppendFormat(" AND MessageDateLimit>{0}", HelpersObnorelPublic.Common.SQLiteDate(Now()))
                 End Select
-                sql3.Append(" ORDER BY CreatedDate ASC")
-                sql3.Append(" LIMIT 1")
+                sqlMessage.Append(" ORDER BY CreatedDate ASC")
+                sqlMessage.Append(" LIMIT 1")
 
-                Dim DR_pollMessage As DataRow = SQL2.GetDataRow(sql3.ToString(), accountGUID)
+                Dim DR_pollMessage As DataRow = SQL2.GetDataRow(sqlMessage.ToString(), accountGUID)
                 If DR_pollMessage IsNot Nothing Then
                     SQL2.DELETE_FROM_TABLE(dbTable_PollMessage, DR_pollMessage("GUID"))
                     pollMessageId = HelpersObnorelPublic.Common.GetRandomString(6, HelpersObnorelPublic.Enums.RamdomType.NUMERIC)
@@ -377,11 +377,11 @@ Partial Public Class Queries2
         End Function
 
         Public Shared Function GetACSServer(schemeGUID As String) As String
-            Dim dbTable_configuration As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
+            Dim dbTable_schemes As String = AutoprovDB.GetTableName(dbTables.ninja_schemes)
 
             Dim condition As String = "GUID=@p0 AND ACSActive=1"
 
-            Return SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_configuration, "ACSServer", condition, GetType(String), schemeGUID)
+            Return SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_schemes, "ACSServer", condition, GetType(String), schemeGUID)
         End Function
 
     End Class

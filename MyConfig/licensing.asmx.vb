@@ -9,7 +9,7 @@ Public Class Global_services_licensing
         Public Shared Sub ResponseCustomerLicenseKeys()
             Dim request = HttpContext.Current.Request
             Dim aesKey As String = "AES_KEY_PLACEHOLDER"
-            Dim bytes As Byte() = HelpersObnorelPublic.InOut.StreamToByteArray(HttpContext.Current.Request.InputStream, HttpContext.Current.Request.ContentLength)
+            Dim bytes As Byte() = HelpersObnorelPublic.InOut.StreamToByteArray(request.InputStream, request.ContentLength)
 
             If bytes IsNot Nothing AndAlso bytes.Length > 0 Then
 
