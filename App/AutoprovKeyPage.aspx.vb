@@ -65,7 +65,7 @@ Partial Class AutoprovKeyPage
 #End Region
 
 #Region "constants"
-    Const paramSeparator As HelpersAutoprov.Params.paramsListDelimiter = 0
+    Const paramSeparator As HelpersAutoprov.Params.paramsListDelimiter = HelpersAutoprov.Params.paramsListDelimiter.Pipe
 #End Region
 
 
@@ -211,7 +211,7 @@ Partial Class AutoprovKeyPage
         End If
 
         'parse LCID
-        _reqLCID = IIf(IsNumeric(_reqLCID), _reqLCID, 1033)
+        _reqLCID = IIf(IsNumeric(_reqLCID), _reqLCID, Consts.Licensing.DefaultLCID)
         LICID.ParseLICID(_reqLCID, "")
     End Sub
 

@@ -21,25 +21,25 @@ Public Class license_dalmetro_get_status
         Dim response As New _responses.ResponseSoftphoneAPI()
 
         Dim jsSerial As New JavaScriptSerializer
-        Dim responseStatus As Enums.ResponseStatus = 0
+        Dim responseStatus As Enums.ResponseStatus = Enums.ResponseStatus.NotSet
 
         Dim _license As XLicense.Lic = HttpContext.Current.Application("AppVarName_License")
-        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, 1033)
+        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, Consts.Licensing.DefaultLCID)
         Dim action As New DoAction()
 
         Dim licCode = action.GetActivationKey(urlParams.LicenseKey, urlParams.scheme.GUID, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID)
 
         If licCode.LicenseKey = "" Then
-            responseStatus = 2279
+            responseStatus = Enums.ResponseStatus.err_LicKeyDoesntExist
         ElseIf Not (licCode.IsActive) Then
-            responseStatus = 3031
+            responseStatus = Enums.ResponseStatus.Failure_License_is_not_active
         Else
             Dim msgPhoneStatus As Enums.PhoneStatus = LICID.GetPhoneStatus(licCode, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID, False)
-            If msgPhoneStatus = 0 Then
+            If msgPhoneStatus = Enums.PhoneStatus.Active Then
 
-                responseStatus = 9501
+                responseStatus = Enums.ResponseStatus.DalmetroPhoneRegistered
             Else
-                responseStatus = 5001
+                responseStatus = Enums.ResponseStatus.DalmetroPhoneNotRegistered
             End If
         End If
 

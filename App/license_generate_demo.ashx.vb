@@ -24,10 +24,10 @@ Public Class license_generate_demo
         dataIn.LicenseKey = AutoprovLibs.v1.JugglerLicenser.GetClearCode(dataIn.LicenseKey)
 
         Dim _license As XLicense.Lic = HttpContext.Current.Application("AppVarName_License")
-        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, 1033)
+        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, Consts.Licensing.DefaultLCID)
         Dim action As New DoAction
 
-        Dim responseStatus As Enums.ResponseStatus = 0
+        Dim responseStatus As Enums.ResponseStatus = Enums.ResponseStatus.NotSet
         Dim bytesAPR() As Byte = Nothing
         Dim errApr As String = ""
 

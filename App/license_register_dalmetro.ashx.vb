@@ -20,12 +20,12 @@ Public Class license_register_dalmetro
         Dim response As New _responses.ResponseSoftphoneAPI()
 
         Dim jsSerial As New JavaScriptSerializer
-        Dim responseStatus As Enums.ResponseStatus = 0
+        Dim responseStatus As Enums.ResponseStatus = Enums.ResponseStatus.NotSet
         Dim bytesAPR() As Byte = Nothing
         Dim errApr As String = ""
 
         Dim _license As XLicense.Lic = HttpContext.Current.Application("AppVarName_License")
-        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, 1033)
+        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, Consts.Licensing.DefaultLCID)
 
         Dim action As New DoAction
 
@@ -58,7 +58,7 @@ Public Class license_register_dalmetro
             Dim nullDate As New Date(1899, 12, 31)
             Dim licCodeAdded As Boolean = Queries2.NinjaLicensing.SaveLicense(_license.Licensing.UseInternRequest, _license.customerGUID, "", "", "", tmpLicR, tmpLicL, urlParams.scheme.GUID, urlParams.BrandID, Now, licClearCode, 1, 1, False, Now, nullDate, tmpCuNr, tmpLicID, licPrevID)
             If licCodeAdded Then
-                action.GenerateKeyAPR(licClearCode, licExpirationDate, 15, False, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID, responseStatus, bytesAPR, errApr)
+                action.GenerateKeyAPR(licClearCode, licExpirationDate, Enums.RegUnregReason.DalmetroRegistration, False, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID, responseStatus, bytesAPR, errApr)
 
 
                 If errApr = "" And (Not IsNothing(bytesAPR)) AndAlso bytesAPR.Length > 0 Then
@@ -68,17 +68,17 @@ Public Class license_register_dalmetro
                     Queries2.NinjaLicensing.RemoveLicense(licClearCode)
                 End If
             Else
-                responseStatus = 2307
+                responseStatus = Enums.ResponseStatus.err_LicKeyNotSaved
             End If
 
         Else
             Dim key = action.GetActivationKey(urlParams.LicenseKey, urlParams.scheme.GUID, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID)
             If key.LicenseKey = "" Then
-                responseStatus = 2279
+                responseStatus = Enums.ResponseStatus.err_LicKeyDoesntExist
             ElseIf Not (key.IsActive) Then
-                responseStatus = 3031
+                responseStatus = Enums.ResponseStatus.Failure_License_is_not_active
             Else
-                action.GenerateKeyAPR(key.LicenseKey, licExpirationDate, 15, False, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID, responseStatus, bytesAPR, errApr)
+                action.GenerateKeyAPR(key.LicenseKey, licExpirationDate, Enums.RegUnregReason.DalmetroRegistration, False, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID, responseStatus, bytesAPR, errApr)
                 If errApr = "" And (Not IsNothing(bytesAPR)) AndAlso bytesAPR.Length > 0 Then
                     action.RegisterPhone(key, urlParams.LicID)
                 End If

@@ -16,7 +16,7 @@ Public Class license_register_phone
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
 
         Dim _license As XLicense.Lic = HttpContext.Current.Application("AppVarName_License")
-        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, 1033)
+        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, Consts.Licensing.DefaultLCID)
 
         Dim JugglerLicensing As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_license_codes)
         Dim JugglerLicensingCounter As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_license_codes_counters)
@@ -117,7 +117,7 @@ Public Class license_register_phone
             Dim qResult As Enums.ResponseStatus = _autoprov.CheckRegisterPhone(ninja_license_code.CustomerNumber, ninja_license_code.LicenseKey, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID, dontCheckLicenseCount)
 
 
-            If (qResult = 9001 Or qResult = 9003 Or qResult = 9005) Then
+            If (qResult = Enums.ResponseStatus.ok_LicKeyIsValid Or qResult = Enums.ResponseStatus.ok_LicKeyCanBeRegistered Or qResult = Enums.ResponseStatus.ok_LicKeyCanBeRegisteredBrand) Then
                 Dim action As New DoAction
 
                 If (useLicCode) Then
@@ -126,7 +126,7 @@ Public Class license_register_phone
                 Else
                     Dim licenceDate As Date = CDate(IIf(_license.customerGUID = "6147583a1be845a5b015058a12f2844c", Now, ninja_license_code.LicenseDate))
                     Dim EnableP2PEncryption As Boolean = CheckEnableP2PEncryption(ninja_license_code.ShopCustomerGUID, ninja_license_code.ShopInvoiceGUID, ninja_license_code.ShopArticleGUID)
-                    action.GenerateKeyAPR(ninja_license_code.LicenseKey, licenceDate, 11, EnableP2PEncryption, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID, qResult, bytesAPR, errApr)
+                    action.GenerateKeyAPR(ninja_license_code.LicenseKey, licenceDate, Enums.RegUnregReason.Registration, EnableP2PEncryption, urlParams.LicID, urlParams.LicID_Left, urlParams.PreviousLicID, qResult, bytesAPR, errApr)
                     If (String.IsNullOrEmpty(errApr)) And (Not IsNothing(bytesAPR)) AndAlso bytesAPR.Length > 0 Then
                         action.RegisterPhone(ninja_license_code, urlParams.LicID)
                     End If
@@ -147,7 +147,7 @@ Public Class license_register_phone
             Dim _service = _config.Services.Find(Function(x) x.Enabled And x.Type = AutoprovLibs.v2.Structures.Config.Service.ServiceType.ObnorelAdmin)
             If (Not IsNothing(_service)) AndAlso _service.URI > "" Then
                 Dim sessionID As String = HelpersObnorelPublic.Common.NewGUID(32)
-                Dim url = String.Format(_service.URI, sessionID, CInt(20162031))
+                Dim url = String.Format(_service.URI, sessionID, 20162031)
                 Dim req As New AutoprovSharedLibs.Structures.ObnorelAdmin.Request.RequestEnableP2PEncryption With
                 {
                     .TimeStamp = Now,

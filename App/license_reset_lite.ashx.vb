@@ -30,7 +30,7 @@ Public Class license_reset_lite
         Dim JSS As New JavaScriptSerializer
 
         Dim License As Lic = HttpContext.Current.Application("AppVarName_License")
-        Dim req As New RequestUrlParams(HttpContext.Current.Request, 1033)
+        Dim req As New RequestUrlParams(HttpContext.Current.Request, Consts.Licensing.DefaultLCID)
 
         Dim ResponseStatus As ResponseStatus = Nothing
 

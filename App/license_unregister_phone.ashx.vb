@@ -35,11 +35,11 @@ Public Class license_unregister_phone
         dataIn.LicenseKey = AutoprovLibs.v1.JugglerLicenser.GetClearCode(dataIn.LicenseKey)
 
         Dim _license As XLicense.Lic = HttpContext.Current.Application("AppVarName_License")
-        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, 1033)
+        Dim urlParams As New HelpersLicenseForm.RequestUrlParams(HttpContext.Current.Request, Consts.Licensing.DefaultLCID)
 
         Dim useLicCode As Boolean = urlParams.libParams.ParamValueIsTrue("\CompilerValue\License\ResponseMethod\XMLLicense")
 
-        Dim responseStatus As Enums.ResponseStatus = 0
+        Dim responseStatus As Enums.ResponseStatus = Enums.ResponseStatus.NotSet
         Dim bytesAPR() As Byte = Nothing
         Dim errApr As String = ""
 

@@ -237,7 +237,7 @@ Public Class HelpersLicensing_2015
          Return result
       End Function
       Public Sub GenerateKeyAPR(licenseKey As String, licenseDate As Date, regUnregReason As RegUnregReason, enableP2PEncryption As Boolean, licId As String, licId_Left As String, previousLicId As String, ByRef responseStatus As ResponseStatus, ByRef APR() As Byte, ByRef [error] As String)
-         Dim pRequest As New HelpersLicenseForm.RequestUrlParams(System.Web.HttpContext.Current.Request, 1033)
+         Dim pRequest As New HelpersLicenseForm.RequestUrlParams(System.Web.HttpContext.Current.Request, Consts.Licensing.DefaultLCID)
          Dim schemeParams As List(Of HelpersAutoprov.PhoneParams.AprParam) = pRequest.schemeParams
          Dim activationKey As AutoprovLibs.v1.KeysLicense.Autoprovisioning.JugglerKey = pHelpersKeysLicenseAutoprovisioning.GetJugglerKey(licenseKey, licId, licId_Left, previousLicId)
          If activationKey.IsTestKey Or (Not pRequest.scheme.isBrand) Then
@@ -291,7 +291,7 @@ Public Class HelpersLicensing_2015
          If responseStatus = HelpersAutoprov.Enums.ResponseStatus.ok_LicKeyIsValid Or responseStatus = HelpersAutoprov.Enums.ResponseStatus.ok_LicKeyCanBeRegistered Or responseStatus = HelpersAutoprov.Enums.ResponseStatus.ok_LicKeyCanBeRegisteredBrand Then
             ' The log entry is written before the file is generated, so it is recorded even when
             ' generation fails.
-            Queries2.NinjaLicensing.AddLicenseLog(activationKey.LicenseKey, pRequest.LicID, pRequest.SoftwareVersion, 0, regUnregReason)
+            Queries2.NinjaLicensing.AddLicenseLog(activationKey.LicenseKey, pRequest.LicID, pRequest.SoftwareVersion, PhoneStatus.Active, regUnregReason)
             GenarateAPR(pRequest.schemeParams, activationKey, licenseDate, enableP2PEncryption, APR, [error])
             ' Any error text or an empty buffer turns an ok status into err_LicKeyNotDelivered.
             ' The error text is still returned to the caller.
@@ -336,7 +336,7 @@ Public Class HelpersLicensing_2015
       Public Shared Sub DoResponse(responseStatus As HelpersAutoprov.Enums.ResponseStatus, lcid As Integer)
          Dim [error] As String = [Enum].GetName(GetType(HelpersAutoprov.Enums.ResponseStatus), responseStatus)
          [error] = Replace([error], "_", " ")
-         Dim rm As Resources.ResourceManager = HelpersAutoprov.Helpers.Resources.GetResourceManager(1033, lcid)
+         Dim rm As Resources.ResourceManager = HelpersAutoprov.Helpers.Resources.GetResourceManager(Consts.Licensing.DefaultLCID, lcid)
          [error] = HelpersObnorelPublic.Resources.GetString(rm, "license_ENUMSTR", "", responseStatus)
          ' Sends a status-only response with no file. The session ID argument 0 becomes "0".
          DoResponse(responseStatus, Nothing, 0, False, [error])

@@ -38,7 +38,7 @@ Partial Public Class Global_pages
             End If
 
             If messageBody > "" Then
-                If messageType = 6 Then ' expire warning
+                If messageType = MessageTypes.licenseWillExpire Then
                     messageBody = Replace(messageBody, "%LICENCE_EXPIRE%", objRequest.QueryString("expires"))
                 End If
 

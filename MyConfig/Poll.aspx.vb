@@ -222,7 +222,7 @@ Partial Public Class Global_pages
                     If account.BoolSchemePriorPoll Then pollIndex = account.SchemePollIndex
 
                     ' get poll by index
-                    If pollIndex > 0 And pollReloadObject.PollActionID > "" Then
+                    If pollIndex > Polls.ConnectionError And pollReloadObject.PollActionID > "" Then
                         pollIndex = Polls.Reload
                         pollActionID = pollReloadObject.PollActionID
                     End If
@@ -243,7 +243,7 @@ Partial Public Class Global_pages
         End Sub
 
         Private Shared Sub ResponsePoll(URLParams As IncomingParams.Poll, err As Errors, profileLicensingEnabled As Boolean, ex As System.Exception)
-            Dim pollIndex As Polls = 0
+            Dim pollIndex As Polls = Polls.ConnectionError
             If err = Errors.TryCatch Then pollIndex = Polls.Message
             Dim strXml As String = GetPollXml(URLParams, err, profileLicensingEnabled, pollIndex, "", "", "", False, False)
 
@@ -399,7 +399,7 @@ returnResponse:
             XmlAppendNode(xml, xml.ChildNodes(1), "Message", New XmlBuilder.XmlNodeAttribute("Value", String.Format("{0}message.aspx?type=8&lcid={1}", pXlic.autoprovURL, URLParams.LCID)), "")
 
             ' errors
-            If err > 0 Then
+            If err > Errors.NotSet Then
                 Dim nodeErrors As XmlNode
                 nodeErrors = XmlAppendNode(xml, xml.ChildNodes(1), "Errors", "")
 

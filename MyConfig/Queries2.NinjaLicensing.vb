@@ -205,8 +205,8 @@ Partial Public Class Queries2
         End Function
 
         Public Shared Function UnregisterPhones(licenseKey As String) As Boolean
-            Dim phoneStatusFrom As Integer = 0
-            Dim phoneStatusTo As Integer = 1
+            Dim phoneStatusFrom As Integer = HelpersAutoprov.Enums.PhoneStatus.Active
+            Dim phoneStatusTo As Integer = HelpersAutoprov.Enums.PhoneStatus.Unregistered
             Dim sql As String
             Dim result As Boolean
 
@@ -221,7 +221,7 @@ Partial Public Class Queries2
             Dim GUID As String = SQL2.SELECT_SCALAR_FROM_TABLE(dbTablePhoneIds, "GUID", condition, GetType(String))
             HelpersAutoprov.Queries.Licensing.UpdatePhoneID(GUID, licenseKey, licid_left, licid)
 
-            Dim phoneStatusTo As Integer = 1
+            Dim phoneStatusTo As Integer = HelpersAutoprov.Enums.PhoneStatus.Unregistered
             Dim sql As String = String.Format("UPDATE {0} SET PhoneStatus={1} WHERE {2}", dbTablePhoneIds, phoneStatusTo, condition)
             Dim result As Boolean = SQL2.ExecuteCommand(sql)
 
@@ -229,8 +229,6 @@ Partial Public Class Queries2
         End Function
 
         Public Shared Function UnregisterOldPhone(schemeGUID As String, oldPhoneId As String, newPhoneId As String) As Boolean
-            Dim phoneStatusFrom As Integer = 0
-            Dim phoneStatusTo As Integer = 1
             Dim sql As New Text.StringBuilder()
             Dim result As Boolean
 

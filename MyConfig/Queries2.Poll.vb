@@ -126,7 +126,7 @@ Partial Public Class Queries2
 
             pollIndex = SQL2.SELECT_SCALAR_FROM_TABLE(dbTableSchemes, "pollIndex", sql.ToString(), GetType(Integer), schemeGUID)
 
-            If CInt(pollIndex) > 0 Then
+            If pollIndex > Polls.ConnectionError Then
                 sql = New StringBuilder()
 
                 sql.Append(" SchemeGUID=@p0")

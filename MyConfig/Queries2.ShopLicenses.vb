@@ -410,7 +410,7 @@ Partial Public Class Queries2
                 Return False
             End If
 
-            Dim phoneStatusTo As Integer = 1
+            Dim phoneStatusTo As Integer = HelpersAutoprov.Enums.PhoneStatus.Unregistered
             Dim sql As String = String.Format("UPDATE {0} SET PhoneStatus={1} WHERE GUID='{2}'", db_LicenseCodesPhoneIds, phoneStatusTo, phoneIdGUID)
             Dim result As Boolean = SQL2.ExecuteCommand(sql)
 
