@@ -20,7 +20,6 @@ Public Class license_dalmetro_get_status
 
         Dim response As New _responses.ResponseSoftphoneAPI()
 
-        Dim jsSerial As New JavaScriptSerializer
         Dim responseStatus As Enums.ResponseStatus = Enums.ResponseStatus.NotSet
 
         Dim _license As XLicense.Lic = HttpContext.Current.Application("AppVarName_License")

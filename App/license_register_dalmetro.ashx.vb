@@ -19,7 +19,6 @@ Public Class license_register_dalmetro
 
         Dim response As New _responses.ResponseSoftphoneAPI()
 
-        Dim jsSerial As New JavaScriptSerializer
         Dim responseStatus As Enums.ResponseStatus = Enums.ResponseStatus.NotSet
         Dim bytesAPR() As Byte = Nothing
         Dim errApr As String = ""

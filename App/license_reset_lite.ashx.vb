@@ -27,7 +27,6 @@ Public Class license_reset_lite
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
 
         Dim Response As New ResponseSoftphoneAPI
-        Dim JSS As New JavaScriptSerializer
 
         Dim License As Lic = HttpContext.Current.Application("AppVarName_License")
         Dim req As New RequestUrlParams(HttpContext.Current.Request, Consts.Licensing.DefaultLCID)

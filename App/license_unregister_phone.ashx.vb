@@ -20,8 +20,6 @@ Public Class license_unregister_phone
 
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
 
-        Dim response As New _responses.ResponseSoftphoneAPI()
-
         Dim jsSerial As New JavaScriptSerializer
         Dim paramstr As String = context.Request.QueryString("form_data")
 

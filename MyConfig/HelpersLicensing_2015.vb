@@ -334,10 +334,8 @@ Public Class HelpersLicensing_2015
    ''' </summary>
    Public Class Response
       Public Shared Sub DoResponse(responseStatus As HelpersAutoprov.Enums.ResponseStatus, lcid As Integer)
-         Dim [error] As String = [Enum].GetName(GetType(HelpersAutoprov.Enums.ResponseStatus), responseStatus)
-         [error] = Replace([error], "_", " ")
          Dim rm As Resources.ResourceManager = HelpersAutoprov.Helpers.Resources.GetResourceManager(Consts.Licensing.DefaultLCID, lcid)
-         [error] = HelpersObnorelPublic.Resources.GetString(rm, "license_ENUMSTR", "", responseStatus)
+         Dim [error] As String = HelpersObnorelPublic.Resources.GetString(rm, "license_ENUMSTR", "", responseStatus)
          ' Sends a status-only response with no file. The session ID argument 0 becomes "0".
          DoResponse(responseStatus, Nothing, 0, False, [error])
       End Sub

@@ -190,7 +190,6 @@ Partial Public Class Global_pages
                 Try
                     If ACSPoll(pollParams, WizardEnabled, pollParams.SchemeGUID, pollParams.LICID, pollParams.LCID, pollParams.ACSUsername, pollParams.ACSPassword, pXlic) Then Exit Sub
                 Catch ex As Exception
-                    Dim msg As String = ex.Message
                 End Try
 
                 If pollParams.SchemeGUID > "" Or pollParams.AccountGUID > "" Then

@@ -110,7 +110,7 @@ Partial Public Class Queries2
         End Function
 
         Private Shared Function TrimStrings(inStr As String, maxLength As Integer) As String
-            If inStr > "" AndAlso CType(inStr, String).Length > maxLength Then
+            If inStr > "" AndAlso inStr.Length > maxLength Then
                 inStr = inStr.Substring(0, maxLength)
             End If
 

@@ -40,9 +40,7 @@ Partial Public Class Queries2
                 End Try
             Next
 
-            Dim respData As Byte() = HelpersObnorelPublic.Data.SerializeDataset(DS_result, True, "DATASET_KEY_PLACEHOLDER")
-
-            Return respData
+            Return HelpersObnorelPublic.Data.SerializeDataset(DS_result, True, "DATASET_KEY_PLACEHOLDER")
         End Function
 
         Public Shared Function ImportData(data() As Byte, clearBeforeImport As Boolean, ByRef cntTables As Integer, ByRef cntRows As Integer, ByRef errors As Integer) As Boolean
@@ -210,9 +208,7 @@ Partial Public Class Queries2
                 DS.DataSetName = "WholeDatabase"
             End If
 
-            Dim respData As Byte() = HelpersObnorelPublic.Data.SerializeDataset(DS, True, "DATASET_KEY_PLACEHOLDER")
-
-            Return respData
+            Return HelpersObnorelPublic.Data.SerializeDataset(DS, True, "DATASET_KEY_PLACEHOLDER")
         End Function
 
     End Class

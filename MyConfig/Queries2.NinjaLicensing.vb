@@ -42,9 +42,7 @@ Partial Public Class Queries2
             paramValues.Add(New SQL2.FieldValue("Lastname", lastname))
             paramValues.Add(New SQL2.FieldValue("Company", company))
 
-            Dim result As Boolean = SQL2.SaveRow(dbTableCodes, paramValues, "GUID", HelpersObnorelPublic.Common.NewGUID(32), False)
-
-            Return result
+            Return SQL2.SaveRow(dbTableCodes, paramValues, "GUID", HelpersObnorelPublic.Common.NewGUID(32), False)
         End Function
 
         Public Class LicensePhone
@@ -64,9 +62,7 @@ Partial Public Class Queries2
             paramValues.Add(New SQL2.FieldValue("PhoneStatus", phoneStatus))
             paramValues.Add(New SQL2.FieldValue("CreatedDate", createdDate))
 
-            Dim result As Boolean = SQL2.SaveRow(dbTablePhoneIds, paramValues, "GUID", HelpersObnorelPublic.Common.NewGUID(32), False)
-
-            Return result
+            Return SQL2.SaveRow(dbTablePhoneIds, paramValues, "GUID", HelpersObnorelPublic.Common.NewGUID(32), False)
         End Function
 
         Public Shared Function UpdateLicense(licenseKey As String, licenseCounter As Integer) As Boolean
@@ -75,8 +71,7 @@ Partial Public Class Queries2
             sql.AppendFormat(" LicenseCounter={0},", licenseCounter)
             sql.AppendFormat(" ChangedDate='{0}'", HelpersObnorelPublic.Common.MySqlDate(Now(), True))
             sql.AppendFormat(" WHERE LicenseKey='{0}'", licenseKey)
-            Dim result As Boolean = SQL2.ExecuteCommand(sql)
-            Return result
+            Return SQL2.ExecuteCommand(sql)
         End Function
 
         Public Shared Function RemoveLicense(licenseKey As String) As Boolean
@@ -192,16 +187,12 @@ Partial Public Class Queries2
 
         Public Shared Function ActivateLicense(licenseKey As String) As Boolean
             Dim sql As String = String.Format("UPDATE {0} SET IsActive=1 WHERE LicenseKey='{1}'", dbTableCodes, licenseKey)
-            Dim result As Boolean = SQL2.ExecuteCommand(sql)
-
-            Return result
+            Return SQL2.ExecuteCommand(sql)
         End Function
 
         Public Shared Function DeactivateLicense(licenseKey As String) As Boolean
             Dim sql As String = String.Format("UPDATE {0} SET IsActive=0 WHERE LicenseKey='{1}'", dbTableCodes, licenseKey)
-            Dim result As Boolean = SQL2.ExecuteCommand(sql)
-
-            Return result
+            Return SQL2.ExecuteCommand(sql)
         End Function
 
         Public Shared Function UnregisterPhones(licenseKey As String) As Boolean
@@ -223,9 +214,7 @@ Partial Public Class Queries2
 
             Dim phoneStatusTo As Integer = HelpersAutoprov.Enums.PhoneStatus.Unregistered
             Dim sql As String = String.Format("UPDATE {0} SET PhoneStatus={1} WHERE {2}", dbTablePhoneIds, phoneStatusTo, condition)
-            Dim result As Boolean = SQL2.ExecuteCommand(sql)
-
-            Return result
+            Return SQL2.ExecuteCommand(sql)
         End Function
 
         Public Shared Function UnregisterOldPhone(schemeGUID As String, oldPhoneId As String, newPhoneId As String) As Boolean
@@ -255,9 +244,7 @@ Partial Public Class Queries2
             '12: RegisterPhone, oldLicid = "" And newLicid > "": RegReason.NewLicid
             paramValues.Add(New SQL2.FieldValue("ReasonString", reason))
 
-            Dim result As Boolean = SQL2.SaveRow(dbTableLogs, paramValues, "GUID", HelpersObnorelPublic.Common.NewGUID(32), False)
-
-            Return result
+            Return SQL2.SaveRow(dbTableLogs, paramValues, "GUID", HelpersObnorelPublic.Common.NewGUID(32), False)
         End Function
 
         Public Shared Function SetCheckYoda(licenseCheckYoda As AutoprovLibs.v2017.Structures.LicenseCheckYoda) As Boolean
@@ -298,8 +285,7 @@ Partial Public Class Queries2
             sql.AppendFormat(", LastVersionUpdate='{0}'", HelpersObnorelPublic.Common.MySqlNow())
             sql.AppendFormat(" WHERE LicenseKey='{0}'", licenseKey)
             sql.AppendFormat(" AND PhoneId='{0}'", phoneId)
-            Dim result As Boolean = SQL2.ExecuteCommand(sql)
-            Return result
+            Return SQL2.ExecuteCommand(sql)
         End Function
 
         Public Shared Function AddLicenseErrorLog(errorType As HelpersAutoprov.Enums.ResponseStatus, schemeGUID As String, _
@@ -315,8 +301,7 @@ Partial Public Class Queries2
             paramValues.Add(New SQL2.FieldValue("ErrorType", CInt(errorType)))
             paramValues.Add(New SQL2.FieldValue("ErrorString", Replace(System.Enum.GetName(GetType(HelpersAutoprov.Enums.ResponseStatus), errorType), "_", " ")))
 
-            Dim result As Boolean = SQL2.SaveRow(dbTableErrorLogs, paramValues, "GUID", HelpersObnorelPublic.Common.NewGUID(32), False)
-            Return result
+            Return SQL2.SaveRow(dbTableErrorLogs, paramValues, "GUID", HelpersObnorelPublic.Common.NewGUID(32), False)
         End Function
 
     End Class

@@ -235,7 +235,6 @@ Partial Public Class Queries2
             Dim sql As New StringBuilder()
 
             Dim Q_limit As DateTime = Now().AddSeconds(0 - pollTimer - 1)
-            Dim dbType As SQL2.dbTypes = SQL2.GetDbType()
 
             sql.Append("SELECT SchemeGUID, COUNT(*) AS PollCount")
             sql.AppendFormat(" FROM {0}", dbTable_polls)
@@ -244,9 +243,7 @@ Partial Public Class Queries2
             sql.Append(" GROUP BY SchemeGUID")
 
             Dim DT_polls As DataTable = SQL2.GetDataTable(sql)
-            Dim resultList As List(Of AutoprovLibs.v2.Structures.DB.poll_requests_counter) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovLibs.v2.Structures.DB.poll_requests_counter)(DT_polls)
-
-            Return resultList
+            Return HelpersObnorelPublic.Data.DataTableToList(Of AutoprovLibs.v2.Structures.DB.poll_requests_counter)(DT_polls)
         End Function
 
         Private Shared Function FieldDateLimit(fieldName As String) As String

@@ -31,12 +31,11 @@ Partial Public Class Queries2
             Dim condition As String = String.Format("deleted=0 AND active=1 AND disablePoll=0 AND (YEAR(ValidUntil)=1899 OR ValidUntil>=CURDATE()) AND pollTimer>{0}", globalPollTimer)
             Dim sql As String = String.Format("SELECT GUID FROM {0} WHERE {1}", _dbTable, condition)
 
-            Dim result As ArrayList = SQL2.GetArrayList(sql)
-            Return result
+            Return SQL2.GetArrayList(sql)
         End Function
 
         Public Shared Function GetPollTimer(schemeGUID As String) As Integer
-            Return CType(SQL2.SELECT_SCALAR_FROM_TABLE(_dbTable, "PollTimer", String.Format("GUID='{0}'", schemeGUID), GetType(Integer)), Integer)
+            Return SQL2.SELECT_SCALAR_FROM_TABLE(_dbTable, "PollTimer", String.Format("GUID='{0}'", schemeGUID), GetType(Integer))
         End Function
 
         Public Shared Function OBSOLETE_MOVED_TO_LIBRARIES_____GetBrandsParamSalts() As List(Of BrandParamSalt)
@@ -52,11 +51,10 @@ Partial Public Class Queries2
 
             Dim DT_params As DataTable = SQL2.GetDataTable(sql)
             For Each R As DataRow In DT_params.Select(String.Format("params LIKE '%{0}%'", "\WebApp\ParamSalt"))
-                Dim paramsValue As String = HelpersAutoprov.Params.GetCleanParams(R("params"), False)
-                Dim paramsClean As String = paramsValue
+                Dim paramsClean As String = HelpersAutoprov.Params.GetCleanParams(R("params"), False)
 
                 Dim schemeGUID As String = R("GUID")
-                Dim paramSalt As String = HelpersAutoprov.Params.GetParamValue(paramsClean, String.Format("\WebApp\ParamSalt", 0))
+                Dim paramSalt As String = HelpersAutoprov.Params.GetParamValue(paramsClean, "\WebApp\ParamSalt")
 
                 If paramSalt > "" Then
                     result.Add(New BrandParamSalt(schemeGUID, paramSalt))

@@ -23,8 +23,7 @@ Partial Public Class Queries2
             LicenseKey_not_found = 1042
         End Enum
         Private Shared Function ErrorString(err As ShopLicenses.[error]) As String
-            Dim result As String = String.Format("ERROR;{0};{1}", CInt(err), System.Enum.GetName(GetType(ShopLicenses.[error]), err))
-            Return result
+            Return String.Format("ERROR;{0};{1}", CInt(err), System.Enum.GetName(GetType(ShopLicenses.[error]), err))
         End Function
 
         Private Shared db_LicenseCodes As String = AutoprovDB.GetTableName(dbTables.ninja_keys_license_codes)
@@ -141,9 +140,7 @@ Partial Public Class Queries2
             If ShopInvoiceGUID > "" Then
                 Q.AppendFormat(" AND ShopInvoiceGUID='{0}'", ShopInvoiceGUID)
             End If
-            Dim DT_LicCodeList As DataTable = SQL2.SELECT_FROM_TABLE(db_LicenseCodes, Q.ToString(), "")
-
-            Return DT_LicCodeList
+            Return SQL2.SELECT_FROM_TABLE(db_LicenseCodes, Q.ToString(), "")
         End Function
 
         Public Shared Function DecreaseLicenseCounter(customerGUID As String, _
@@ -182,9 +179,7 @@ Partial Public Class Queries2
             paramValues.Add(New SQL2.FieldValue("Quantity", quantity))
             paramValues.Add(New SQL2.FieldValue("LicenseKey", licenseKey))
 
-            Dim result As Boolean = SQL2.SaveRow(db_licenseRequLicHistory, paramValues, "GUID", GUID, True)
-
-            Return result
+            Return SQL2.SaveRow(db_licenseRequLicHistory, paramValues, "GUID", GUID, True)
         End Function
 
         Public Shared Sub ClearRedondantLicenseCodes(shopCustomerGUID As String)
@@ -233,9 +228,7 @@ Partial Public Class Queries2
 
         Public Shared Function GetCustomerLicenseKeys(shopCustomerGUID As String) As List(Of AutoprovSharedLibs.Structures.LicenseCode)
             Dim DT_licCodes As DataTable = SQL2.SELECT_FROM_TABLE(db_LicenseCodes, String.Format("ShopCustomerGUID='{0}'", shopCustomerGUID), "")
-            Dim RES_licCodes As List(Of AutoprovSharedLibs.Structures.LicenseCode) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCode)(DT_licCodes)
-
-            Return RES_licCodes
+            Return HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCode)(DT_licCodes)
         End Function
 
         Public Shared Function GetCustomerLicenseKey_v2(shopCustomerGUID As String, invoiceGUIDs As ArrayList, articleGUIDs As ArrayList, _
@@ -277,9 +270,7 @@ Partial Public Class Queries2
         Public Shared Function GetAllShopLicenseCodes(internCustomerGUID As String) As List(Of AutoprovSharedLibs.Structures.LicenseCode)
             Dim condition As String = String.Format("CustomerGUID='{0}'", internCustomerGUID)
             Dim DT As DataTable = SQL2.SELECT_FROM_TABLE(db_LicenseCodes, "*", "CreatedDate", SQL2.OrderBY.ASC, condition, 0)
-            Dim list_licenseCodes As List(Of AutoprovSharedLibs.Structures.LicenseCode) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCode)(DT)
-
-            Return list_licenseCodes
+            Return HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCode)(DT)
         End Function
 
         Public Shared Function GetCustomerLicenseKey(shopCustomerGUID As String, shopInvoiceGUID As String, shopArticleGUID As String, invoiceDate As DateTime, invoiceUpdateGUIDs As ArrayList) As AutoprovSharedLibs.Structures.LicenseCode
@@ -388,9 +379,7 @@ Partial Public Class Queries2
             Q.AppendFormat(" AND ShopInvoiceGUID='{0}'", shopInvoiceGUID)
             Q.AppendFormat(" AND ShopArticleGUID='{0}'", shopArticleGUID)
 
-            Dim result As Boolean = SQL2.ExecuteCommand(Q)
-
-            Return result
+            Return SQL2.ExecuteCommand(Q)
         End Function
 
         Public Shared Function GetCustomerLicenseKeysPhoneIDs(shopCustomerGUID As String, licenseKey As String) As List(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)
@@ -401,8 +390,7 @@ Partial Public Class Queries2
             Q.AppendFormat(" AND LIC.ShopCustomerGUID='{0}'", shopCustomerGUID)
             Q.AppendFormat(" AND LIC.LicenseKey='{0}'", licenseKey)
 
-            Dim result As List(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)(SQL2.GetDataTable(Q))
-            Return result
+            Return HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)(SQL2.GetDataTable(Q))
         End Function
 
         Public Shared Function UnregisterPhone(phoneIdGUID As String) As Boolean
@@ -412,9 +400,7 @@ Partial Public Class Queries2
 
             Dim phoneStatusTo As Integer = HelpersAutoprov.Enums.PhoneStatus.Unregistered
             Dim sql As String = String.Format("UPDATE {0} SET PhoneStatus={1} WHERE GUID='{2}'", db_LicenseCodesPhoneIds, phoneStatusTo, phoneIdGUID)
-            Dim result As Boolean = SQL2.ExecuteCommand(sql)
-
-            Return result
+            Return SQL2.ExecuteCommand(sql)
         End Function
 
         Private Shared Function SaveLicenseCode(theGUID As String, customerGUID As String, shopCustomerGUID As String, shopInvoiceGUID As String, shopArticleGUID As String, _
@@ -447,9 +433,7 @@ Partial Public Class Queries2
             paramValues.Add(New SQL2.FieldValue("Company", shopCompany))
             paramValues.Add(New SQL2.FieldValue("CustomerNumber2", shopCustomerNumber2))
 
-            Dim result As Boolean = SQL2.SaveRow(db_LicenseCodes, paramValues, "GUID", theGUID, False)
-
-            Return result
+            Return SQL2.SaveRow(db_LicenseCodes, paramValues, "GUID", theGUID, False)
         End Function
 
 
@@ -477,8 +461,7 @@ Partial Public Class Queries2
                 .ActionSuccessfull = result
             End With
 
-            Dim responseData As Byte() = HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
-            Return responseData
+            Return HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
         End Function
 
         Public Shared Function v2018_ModifyQuantity(v2018data As AutoprovSharedLibs.Structures.Licensing.Request.v2018) As Byte()
@@ -495,8 +478,7 @@ Partial Public Class Queries2
                 .MergedQuantity = v2018data.LicenseCounter
             End With
 
-            Dim responseData As Byte() = HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
-            Return responseData
+            Return HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
         End Function
 
         Public Shared Function v2018_ModifyLicenseDate(v2018data As AutoprovSharedLibs.Structures.Licensing.Request.v2018) As Byte()
@@ -513,8 +495,7 @@ Partial Public Class Queries2
                 .ModifiedDate = v2018data.LicenseDate
             End With
 
-            Dim responseData As Byte() = HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
-            Return responseData
+            Return HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
         End Function
 
         Public Shared Function v2018_MergeLicenses(v2018data As AutoprovSharedLibs.Structures.Licensing.Request.v2018) As Byte()
@@ -537,8 +518,7 @@ Partial Public Class Queries2
                 .ModifiedDate = v2018data.LicenseDate
             End With
 
-            Dim responseData As Byte() = HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
-            Return responseData
+            Return HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
         End Function
 
         Public Shared Function v2018_SetLicenseActivation(v2018data As AutoprovSharedLibs.Structures.Licensing.Request.v2018) As Byte()
@@ -554,8 +534,7 @@ Partial Public Class Queries2
                 .ActivationSet = v2018data.IsActive
             End With
 
-            Dim responseData As Byte() = HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
-            Return responseData
+            Return HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
         End Function
 
         Public Shared Function v2018_RemoveLicense(v2018data As AutoprovSharedLibs.Structures.Licensing.Request.v2018) As Byte()
@@ -574,8 +553,7 @@ Partial Public Class Queries2
                 .ActionSuccessfull = result
             End With
 
-            Dim responseData As Byte() = HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
-            Return responseData
+            Return HelpersObnorelPublic.Data.SerializeObject(Of AutoprovSharedLibs.Structures.Licensing.Response.v2018)(response, True, v2018data.EncryptionKey)
         End Function
 
     End Class

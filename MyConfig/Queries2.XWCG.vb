@@ -337,7 +337,6 @@ Partial Public Class Queries2
 
                 result = SQL2.SaveRow(dbTableLogs, paramValues, "GUID", GUID, True)
             Catch ex As Exception
-                Dim x As String = ex.Message
             End Try
 
             Return result
@@ -449,8 +448,7 @@ Partial Public Class Queries2
             Dim DR_messageXML As DataRow = SQL2.SELECT_ROW_FROM_TABLE(dbTable_messages, condition, True, lcid)
 
             If DR_messageXML Is Nothing And Not lcid = "1033" Then
-                Dim conditionDefault As String = String.Format(query, -1, CInt(messageType))
-                Return SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_messages, "messageXML", conditionDefault, GetType(String), "1033")
+                Return SQL2.SELECT_SCALAR_FROM_TABLE(dbTable_messages, "messageXML", condition, GetType(String), "1033")
             Else
                 Try
                     Return DR_messageXML("messageXML")
@@ -468,9 +466,7 @@ Partial Public Class Queries2
         End Function
 
         Public Shared Function AddRequestedModules____OBSOLETE(licid As String, listParams As Generic.List(Of AutoprovConsts.XWCG.xwcgModule)) As Boolean
-            Dim result As Boolean = False
-
-            Return result
+            Return False
         End Function
 
         Public Shared Function GetSipCredentialsFrom_ak_credentials(strTicket As String, _

@@ -64,9 +64,7 @@ Partial Public Class Queries2
             Dim DT_Schemes As DataTable = Queries2.Schemes.GetAllSchemes()
             Dim DT_Params As DataTable = Queries2.Schemes.GetAllParams()
 
-            Dim resultList As List(Of AutoprovLibs.v2.Structures.AutoprovProfile) = HelpersAutoprov.Profiles.GetAllProfiles(DT_Schemes, DT_Params)
-
-            Return resultList
+            Return HelpersAutoprov.Profiles.GetAllProfiles(DT_Schemes, DT_Params)
         End Function
 
     End Class
