@@ -1,4 +1,4 @@
-' Jobs 1 and 2: a phone fetches its provisioning key from AutoprovKeyPage.aspx.
+' A phone fetches its provisioning key from AutoprovKeyPage.aspx.
 Public Class KeyPageTests
 
     Private ReadOnly template As String = NewTemplate("\T\X=1|\A\B=tpl|\SkipList=\T\X=NEVER")

@@ -1,4 +1,4 @@
-' Jobs 10 to 16: the licence page's handlers (license_*.ashx), through their URLs.
+' The licence page's handlers (license_*.ashx), through their URLs.
 Public Class LicenseHandlerTests
     Const Xky = "\CompilerValue\License\Wizard\XKYFile="
 
