@@ -468,9 +468,9 @@ Partial Class AutoprovKeyPage
             Dim bAppendLCIDToPollURL As Boolean = ("1" = HelpersAutoprov.Params.GetParamValue(paramString, "\CompilerValue\AppendLCIDToPollURL", paramSeparator))
 
             Dim licenceParamInPollURL As String = If(bCallLicense_id_replace, "%%license_id%%", _reqLIC)
-            Dim LIDParamInPollURL = If(bAppendLCIDToPollURL, "%%lcid%%", _reqLCID)
+            Dim LCIDParamInPollURL = If(bAppendLCIDToPollURL, "%%lcid%%", _reqLCID)
             Dim autoprovKeysParams As New StringBuilder
-            autoprovKeysParams.AppendFormat("lic={0}&lcid={1}&sch={2}&acc={3}&aid=---ActivationID---", licenceParamInPollURL, LIDParamInPollURL, _reqID, accountGUID)
+            autoprovKeysParams.AppendFormat("lic={0}&lcid={1}&sch={2}&acc={3}&aid=---ActivationID---", licenceParamInPollURL, LCIDParamInPollURL, _reqID, accountGUID)
             'append sc=1 
             If bCallLicense_id_replace Then
                 autoprovKeysParams.Insert(0, "sc=1&")

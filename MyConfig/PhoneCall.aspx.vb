@@ -19,10 +19,10 @@ Partial Public Class Global_pages
             HTML.AddTD(table, False, "Clear param value", "header", "")
             HTML.AddTD(table, False, "Base64-decode param value", "header", "")
 
-            For Each res As String In query.AllKeys
-                HTML.AddTD(table, True, Web.HttpUtility.HtmlEncode(res))
-                HTML.AddTD(table, False, Web.HttpUtility.HtmlEncode(query.Item(res)))
-                HTML.AddTD(table, False, Web.HttpUtility.HtmlEncode(Common.Base64Decode(query.Item(res), Common.Base64Coding.UTF8)))
+            For Each name As String In query.AllKeys
+                HTML.AddTD(table, True, Web.HttpUtility.HtmlEncode(name))
+                HTML.AddTD(table, False, Web.HttpUtility.HtmlEncode(query.Item(name)))
+                HTML.AddTD(table, False, Web.HttpUtility.HtmlEncode(Common.Base64Decode(query.Item(name), Common.Base64Coding.UTF8)))
             Next
 
             Dim sbCss As New text.StringBuilder

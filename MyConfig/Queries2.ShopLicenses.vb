@@ -210,12 +210,12 @@ Partial Public Class Queries2
             Dim DT_licCodes As DataTable = SQL2.SELECT_FROM_TABLE(db_LicenseCodes, String.Format("ShopCustomerGUID='{0}'", shopCustomerGUID), "")
             Dim RES_licCodes As List(Of AutoprovSharedLibs.Structures.LicenseCode) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCode)(DT_licCodes)
 
-            Dim SGUIDs As New ArrayList()
+            Dim licenseKeys As New ArrayList()
             For Each lic As AutoprovSharedLibs.Structures.LicenseCode In RES_licCodes
-                SGUIDs.Add(lic.LicenseKey)
+                licenseKeys.Add(lic.LicenseKey)
             Next
 
-            Dim DT_licCodesPhoneIDs As DataTable = SQL2.SELECT_FROM_TABLE(db_LicenseCodesPhoneIds, String.Format("LicenseKey IN ({0})", HelpersObnorelPublic.Common.ArrayToString(SGUIDs, ",", "'", "'")), "")
+            Dim DT_licCodesPhoneIDs As DataTable = SQL2.SELECT_FROM_TABLE(db_LicenseCodesPhoneIds, String.Format("LicenseKey IN ({0})", HelpersObnorelPublic.Common.ArrayToString(licenseKeys, ",", "'", "'")), "")
             Dim RES_licCodesPhoneIDs As List(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)(DT_licCodesPhoneIDs)
 
             For Each lic As AutoprovSharedLibs.Structures.LicenseCode In RES_licCodes
